@@ -28,7 +28,7 @@ Class LauncherStartup
 
 
             ' SetProcessDPIAware exists only from Windows Vista (major version 6) on.
-            If Environment.OSVersion.Version.Major >= 6 Then
+            If Environment.OSVersion.Platform = PlatformID.Win32NT AndAlso Environment.OSVersion.Version.Major >= 6 Then
                 SetProcessDPIAware()
             End If
             Forms.Application.EnableVisualStyles()
@@ -37,12 +37,7 @@ Class LauncherStartup
             Forms.Application.SetCompatibleTextRenderingDefault(False)
             Try
                 Dim sCult As String = RKbaseCommon.CommonRes.ConfigStr("CultureInfo", "bg-BG")
-                ' Gives WPF elements the configured culture for formatting, with bg-BG as the
-                ' default.
-                FrameworkElement.LanguageProperty.OverrideMetadata(
-                    GetType(FrameworkElement),
-                    New FrameworkPropertyMetadata(
-                    System.Windows.Markup.XmlLanguage.GetLanguage(sCult)))
+                SetWpfLanguage(sCult)
             Catch ex As Exception
 
             End Try
@@ -58,7 +53,7 @@ Class LauncherStartup
             LoadInitData(connusers, conn)
 
             Dim frm As New frmLogin
-            Dim MainForm As Forms.Form
+            Dim MainForm As frmMain
             ' Either the shared setting or the local config value selects frmMain2.
             If RKbaseCommon.CommonRes.SettingBool("RoleBasedRights") OrElse RKbaseCommon.CommonRes.ConfigBool("RoleBasedRights", False) Then
                 MainForm = New frmMain2
@@ -112,6 +107,17 @@ Class LauncherStartup
             ShowErr(ex, "")
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' Gives WPF elements the configured culture for formatting, with bg-BG as the default. It
+    ''' stands in a Sub of its own so that a runtime without WPF fails only at this call.
+    ''' </summary>
+    Private Shared Sub SetWpfLanguage(ByVal sCult As String)
+        FrameworkElement.LanguageProperty.OverrideMetadata(
+            GetType(FrameworkElement),
+            New FrameworkPropertyMetadata(
+            System.Windows.Markup.XmlLanguage.GetLanguage(sCult)))
     End Sub
 
     Public Shared Sub LoadInitData(ByRef ConnUsers As SqlConnection, ByRef Conn As SqlConnection)

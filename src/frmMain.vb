@@ -1408,7 +1408,7 @@ Public Class frmMain
             info.dwTimeout = 0
             info.hwnd = frmForm.Handle
             info.uCount = intFlashTimes
-            FlashWindowEx(info)
+            If Environment.OSVersion.Platform = PlatformID.Win32NT Then FlashWindowEx(info)
         End If
     End Sub
 

@@ -1,7 +1,7 @@
 Option Compare Text
 
 Imports System.Data.SqlClient
-Imports TelvaRaCommon
+Imports RKbaseCommon
 
 Public Class frmUsers
     Inherits System.Windows.Forms.Form

@@ -2,10 +2,10 @@ Option Compare Text
 Imports System.Text
 Imports System.Data.SqlClient
 Imports System.Data.SqlDbType
-Imports TelvaRaControlLib
-Imports TelvaRaCommon
-Imports TelvaRaCommon.CommonRes
-Imports TelvaRaCommon.PasswordHelper
+Imports RKbaseControlLib
+Imports RKbaseCommon
+Imports RKbaseCommon.CommonRes
+Imports RKbaseCommon.PasswordHelper
 
 Partial Public Class frmUsersProp
     Inherits System.Windows.Forms.Form
@@ -24,7 +24,7 @@ Partial Public Class frmUsersProp
     ''' Module and menu nodes keyed by APPMGR COUNTER as text. Root and category nodes are not in
     ''' it, so they are never loaded or saved directly.
     ''' </summary>
-    Private mcollNodes As New TelvaRaDictionary
+    Private mcollNodes As New RKbaseDictionary
     Private miGroupUCode As Integer
     Private mTrans As SqlTransaction
     Private mChangesOccur As Boolean
@@ -158,8 +158,8 @@ Partial Public Class frmUsersProp
             LoadScheme(mtblGroups.Rows(0)("GroupUCode"), True)
         End If
 
-        drdStatus.Items.Add(New TelvaRaControlLib.ListItem("Активен", "Active"))
-        drdStatus.Items.Add(New TelvaRaControlLib.ListItem("Неактивен", "Cancel"))
+        drdStatus.Items.Add(New RKbaseControlLib.ListItem("Активен", "Active"))
+        drdStatus.Items.Add(New RKbaseControlLib.ListItem("Неактивен", "Cancel"))
         drdStatus.DisplayMember = "ItemText"
         drdStatus.ValueMember = "ItemVal"
         drdStatus.SelectedIndex = 0
@@ -169,7 +169,7 @@ Partial Public Class frmUsersProp
     End Sub
 
     Private Sub InitControls(ByVal IsUser As Boolean)
-        Dim li As TelvaRaControlLib.ListItem
+        Dim li As RKbaseControlLib.ListItem
         Dim iSelectedIndex As Integer = 0
         Dim strSQL As String
         Dim dtGroups As New DataTable
@@ -185,7 +185,7 @@ Partial Public Class frmUsersProp
             daGroups.SelectCommand = comm
             daGroups.Fill(dtGroups)
             For Each dr In dtGroups.Rows
-                li = New TelvaRaControlLib.ListItem(dr("GroupName"), dr("GroupUCode"))
+                li = New RKbaseControlLib.ListItem(dr("GroupName"), dr("GroupUCode"))
                 drdGroup.Items.Add(li)
                 drdSchemes.Items.Add(li)
                 If dr("GroupUCode") = miUserGroupUCode Then
@@ -198,9 +198,9 @@ Partial Public Class frmUsersProp
         Else
             txtGroup.DataBindings.Add("Text", mtblGroups, "GroupName")
             txtGroupDescr.DataBindings.Add("Text", mtblGroups, "GroupDescription")
-            li = New TelvaRaControlLib.ListItem("No Rights", "N")
+            li = New RKbaseControlLib.ListItem("No Rights", "N")
             drdRights.Items.Add(li)
-            li = New TelvaRaControlLib.ListItem("Full Rights", "Y")
+            li = New RKbaseControlLib.ListItem("Full Rights", "Y")
             drdRights.Items.Add(li)
             ' A new group's default "" shows as No Rights and is saved as "N".
             If mtblGroups.Rows(0)("GroupConfigurationRight") = "Y" Then
@@ -213,7 +213,7 @@ Partial Public Class frmUsersProp
             daGroups.SelectCommand = comm
             daGroups.Fill(dtGroups)
             For Each dr In dtGroups.Rows
-                li = New TelvaRaControlLib.ListItem(dr("GroupName"), dr("GroupUCode"))
+                li = New RKbaseControlLib.ListItem(dr("GroupName"), dr("GroupUCode"))
                 drdSchemes.Items.Add(li)
             Next
         End If
@@ -650,7 +650,7 @@ Partial Public Class frmUsersProp
 
                 ' The group comes from the combo, which is not bound. EndCurrentEdit then pushes
                 ' the bound text boxes into the row.
-                mtblUsers.Rows(0)("GroupUCode") = CType(drdGroup.SelectedItem, TelvaRaControlLib.ListItem).ItemVal
+                mtblUsers.Rows(0)("GroupUCode") = CType(drdGroup.SelectedItem, RKbaseControlLib.ListItem).ItemVal
                 Me.BindingContext(mtblUsers).EndCurrentEdit()
                 If Not mIsNew Then
                     ' Guarded by Not mIsNew because an added row has no Original version to read.
@@ -683,7 +683,7 @@ Partial Public Class frmUsersProp
                 End If
             Else
                 Dim dr = mtblGroups.Rows(0)
-                mtblGroups.Rows(0)("GroupConfigurationRight") = CType(drdRights.SelectedItem, TelvaRaControlLib.ListItem).ItemVal
+                mtblGroups.Rows(0)("GroupConfigurationRight") = CType(drdRights.SelectedItem, RKbaseControlLib.ListItem).ItemVal
                 Me.BindingContext(mtblGroups).EndCurrentEdit()
                 If Not mIsNew Then blGroupChanged = (dr.RowState = DataRowState.Modified)
                 daGroups.Update(mtblGroups)

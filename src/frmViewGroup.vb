@@ -46,7 +46,7 @@ Public Class frmViewGroup
         Return Nothing
     End Function
 
-    Public Sub Execute()
+    Public Sub Execute() Implements RKbaseCommon.CommonRes.IRKbaseItemObject.Execute
         Dim xmlDoc As New XmlDocument
         Dim strGroupDefFile As String
         Dim xmlMasterView As XmlElement
