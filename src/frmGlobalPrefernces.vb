@@ -1,8 +1,13 @@
-''' <summary>Shell until issue 6 lands.</summary>
+''' <summary>Admin > Global preferences: the tblPreferences rows (Name, Value) of Conn in the
+''' frmSystem editor. The launcher reads them when it starts.</summary>
 Public Class frmGlobalPrefernces
-    Inherits Form
-    Public Conn As SqlClient.SqlConnection
+    Inherits frmSystem
+
     Public Sub New()
-        Throw New NotImplementedException("issue 6")
+        msTable = "tblPreferences"
+        msColumns = "[Name], [Value]"
+        msKey = "Name"
+        mbIdentity = False
+        Text = "Global preferences"
     End Sub
 End Class

@@ -428,6 +428,11 @@ Public Class frmMain
         TempModulesDT.Dispose()
     End Sub
 
+    Private Sub tvModules_AfterExpandCollapse(ByVal sender As Object, ByVal e As TreeViewEventArgs) Handles tvModules.AfterExpand, tvModules.AfterCollapse
+        ' GetModules reads this back: the value name is the top-level node's index.
+        If e.Node.Parent Is Nothing Then Registry.CurrentUser.CreateSubKey("SOFTWARE\\LANMEVIO\\RedKey\\Launcher").SetValue(e.Node.Index, e.Node.IsExpanded)
+    End Sub
+
     Private Function GetModuleName(ByVal ModuleCode As String) As String
         Dim UsersCmd As New SqlCommand
         UsersCmd.Parameters.AddWithValue("@code", ModuleCode)
@@ -560,7 +565,6 @@ Public Class frmMain
                 ' this is the first "V" row. At most one separator is added per menu per rebuild.
                 If Not bSeparatorInViews And mnuSubMenu.Visible And Key(I) = "V" Then
                     mnuSubMenu.DropDownItems.Add(New ToolStripSeparator())
-                    mData.Add(Nothing)
                     bSeparatorInViews = True
                 End If
                 If Not bSeparatorInReportsX And mnuReport.Visible And Key(I) = "M" Then
@@ -660,7 +664,7 @@ Public Class frmMain
     End Sub
 
     Private Sub ProgramItem_Click(ByVal sender As Object, ByVal e As EventArgs)
-        StartForm(CommonRes.GetInt(CType(sender, ToolStripMenuItem).Name))
+        StartForm(CommonRes.GetInt(CType(sender, ToolStripMenuItem).Name), sender)
         ToolStripStatusLabel1.Text = ""
     End Sub
 
@@ -670,8 +674,7 @@ Public Class frmMain
     End Sub
 
     Private Sub ToolsItem_Click(ByVal sender As Object, ByVal e As EventArgs)
-
-
+        StartForm(CommonRes.GetInt(CType(sender, ToolStripMenuItem).Name))
         ToolStripStatusLabel1.Text = ""
     End Sub
 
@@ -680,9 +683,9 @@ Public Class frmMain
         For Each myMenu In mnuTaskList.DropDownItems
             myMenu.Checked = False
         Next
-        CType(sender, MenuItem).Checked = True
+        CType(sender, ToolStripMenuItem).Checked = True
         ' mTaskListData holds the APPMGR counter at the same index as its task-list menu item.
-        StartForm(CType(mTaskListData(sender.Index), Integer), sender)
+        StartForm(CType(mTaskListData(mnuTaskList.DropDownItems.IndexOf(sender)), Integer), sender)
         ToolStripStatusLabel1.Text = ""
     End Sub
 
@@ -701,7 +704,7 @@ Public Class frmMain
         ContextMenu1.Items.Clear()
         Dim myMenu As ToolStripMenuItem
         If mnuSubMenu.Visible Then
-            For Each myMenu In mnuSubMenu.DropDownItems
+            For Each myMenu In mnuSubMenu.DropDownItems.OfType(Of ToolStripMenuItem)()
                 ContextMenu1.Items.Add(New ToolStripMenuItem(myMenu.Text, myMenu.Image, AddressOf SubMenuItem_Click, myMenu.Name))
             Next
         End If
@@ -751,17 +754,17 @@ Public Class frmMain
                             NewItem = New frmQueryMgr()
                         Case Else
                             If LCase(Trim(CommonRes.GetStr(tempDR("PROJECT")))) = "wizards" Then
-                                If Not CType(sender, MenuItem).Checked Then
+                                If Not CType(sender, ToolStripMenuItem).Checked Then
                                     If mnuTaskList.Visible Then
                                         MsgBox("There is already active Task List!")
                                     Else
 
-                                        CType(sender, MenuItem).Checked = True
+                                        CType(sender, ToolStripMenuItem).Checked = True
                                         mnuTaskList.Visible = True
                                         GetTaskListMenu(CInt(CommonRes.GetStr(tempDR("CUSTOM_START")).Split(" "c)(0)))
                                     End If
                                 Else
-                                    CType(sender, MenuItem).Checked = False
+                                    CType(sender, ToolStripMenuItem).Checked = False
                                     mnuTaskList.Visible = False
                                 End If
 
@@ -1073,6 +1076,12 @@ Public Class frmMain
         frmChgPsw.ShowDialog()
     End Sub
 
+    Private Sub mnuAdminSaveToLog_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuAdminSaveToLog.Click
+        ' Switches the writing of shown errors to RedKey.log; the check mark tells the state.
+        RKbaseCommon.ErrHandler.Logging = Not RKbaseCommon.ErrHandler.Logging
+        mnuAdminSaveToLog.Checked = RKbaseCommon.ErrHandler.Logging
+    End Sub
+
     Private Sub frmMain_Closed(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Closed
         SaveFormPos(Me, "Launcher")
         Trace.Flush()
@@ -1304,7 +1313,7 @@ Public Class frmMain
                         End If
                     Else
                         I = PicList.IndexOf(CommonRes.GetStr(dr("Picture")))
-                        tbButton.ImageIndex = I + 1
+                        tbButton.ImageIndex = ImageList2.Images.Count - PicList.Count + I
                     End If
                 Else
                     ' Buttons without a picture use image 0. A picture file that does not exist

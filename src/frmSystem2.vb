@@ -1,8 +1,9 @@
-''' <summary>Shell until issue 6 lands.</summary>
+''' <summary>Admin > System (new): the APPMGR editor on the user database's connection.</summary>
 Public Class frmSystem2
-    Inherits Form
+    Inherits frmSystem
 
     Public Sub New()
-        Throw New NotImplementedException("issue 6")
+        Conn = RKbaseCommon.MSSqlHelper.UserDbGlobalMSSqlHelper.Connection
+        Text = "System (new)"
     End Sub
 End Class

@@ -358,6 +358,9 @@ Public Class frmUsers
 
 
     End Sub
+    Private Sub mnuExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuExit.Click
+        Close()
+    End Sub
     Private Sub mnuOpt_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuOpt.Click
 
     End Sub

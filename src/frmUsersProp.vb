@@ -657,7 +657,8 @@ Partial Public Class frmUsersProp
                     ' Both checks must come before Update, which accepts the row and makes
                     ' Original equal Current.
                     blGroupChanged = GetInt(dr("GroupUCode")) <> GetInt(dr("GroupUCode", DataRowVersion.Original))
-                    blStatusChanged = dr.RowState = DataRowState.Modified
+                    ' By value: the assignments above mark the row Modified even when nothing changed.
+                    blStatusChanged = mtblUsers.Columns.Cast(Of DataColumn).Any(Function(c) Not Equals(dr(c), dr(c, DataRowVersion.Original)))
                 End If
                 daUsers.Update(mtblUsers)
                 mtblUsers.AcceptChanges()
@@ -685,7 +686,7 @@ Partial Public Class frmUsersProp
                 Dim dr = mtblGroups.Rows(0)
                 mtblGroups.Rows(0)("GroupConfigurationRight") = CType(drdRights.SelectedItem, RKbaseControlLib.ListItem).ItemVal
                 Me.BindingContext(mtblGroups).EndCurrentEdit()
-                If Not mIsNew Then blGroupChanged = (dr.RowState = DataRowState.Modified)
+                If Not mIsNew Then blGroupChanged = mtblGroups.Columns.Cast(Of DataColumn).Any(Function(c) Not Equals(dr(c), dr(c, DataRowVersion.Original)))
                 daGroups.Update(mtblGroups)
                 mtblGroups.AcceptChanges()
                 miGroupUCode = GetInt(mtblGroups.Rows(0)("GroupUCode"))
@@ -822,10 +823,9 @@ Partial Public Class frmUsersProp
 
             End Select
         Next
-        ' The batch is empty when the tree has no menu nodes, and the command then has no text to
-        ' run.
+        ' The batch is empty when the tree has no menu nodes; it is then not sent.
         comm.CommandText = sbSQL.ToString
-        comm.ExecuteNonQuery()
+        If sbSQL.Length > 0 Then comm.ExecuteNonQuery()
         Return True
     End Function
 

@@ -1,0 +1,40 @@
+#!/usr/bin/env bash
+# The project's two commands:
+#   ./redkey.sh test    installs what is missing (Mono, Xvfb), builds everything, runs the tests
+#   ./redkey.sh start   builds, starts the stand-ins and the launcher under Mono (on Xvfb without a display)
+set -euo pipefail
+cd "$(dirname "$0")"
+export MONO_IOMAP=all DOTNET_CLI_TELEMETRY_OPTOUT=1 DOTNET_NOLOGO=1
+
+if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null; then
+  apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-complete xvfb >/dev/null
+fi
+dotnet build RedKey.slnx -nologo -v q
+
+pids=()
+cleanup() { for p in "${pids[@]}"; do kill "$p" 2>/dev/null || true; done; }
+trap cleanup EXIT
+
+# start_standin NAME PORT DLL ARGS...: runs a stand-in in the background and waits for its port.
+start_standin() {
+  local name=$1 port=$2; shift 2
+  dotnet "$@" >"bin/$name.log" 2>&1 &
+  pids+=($!)
+  for _ in $(seq 100); do (exec 3<>"/dev/tcp/127.0.0.1/$port") 2>/dev/null && return 0; sleep 0.2; done
+  echo "$name did not start:"; cat "bin/$name.log"; exit 1
+}
+
+case "${1:-}" in
+  test)
+    data=$(mktemp -d)
+    start_standin SqlServer 14330 stubs/SqlServer/bin/SqlServer.dll 14330 "$data"
+    xvfb-run -a dotnet test RedKey.slnx --no-build -nologo
+    ;;
+  start)
+    mkdir -p data
+    start_standin SqlServer 14330 stubs/SqlServer/bin/SqlServer.dll 14330 "$PWD/data"
+    cd bin
+    if [ -n "${DISPLAY:-}" ]; then mono Launcher.exe; else xvfb-run -a mono Launcher.exe; fi
+    ;;
+  *) echo "usage: $0 test|start"; exit 2 ;;
+esac

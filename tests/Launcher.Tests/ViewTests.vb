@@ -1,0 +1,119 @@
+Imports Launcher
+Imports RKbaseControlLib
+
+''' <summary>Issue 4, the views: a view item opens its assembly's frmView, which shows and writes its rows.</summary>
+Public Class ViewTests
+    Implements IDisposable
+
+    Public Sub New()
+        Reset()
+        AddModule("PT", "Projects")
+        Exec(DataDb, "INSERT INTO Project (Name) VALUES ('Alpha'), ('Beta')")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        StopUi()
+    End Sub
+
+    ''' <summary>Signs in, selects the Projects module and clicks its view item.</summary>
+    Public Shared Function ClickViewItem(ByVal main As frmMain) As frmMain
+        If main Is Nothing Then
+            main = StartSignedIn()
+            OnUi(main, Sub() main.tvModules.SelectedNode = main.tvModules.Nodes(0))
+            WaitUntil(Function() OnUi(main, Function() main.mnuSubMenu.Visible), "the module's views")
+        End If
+        Click(main, OnUi(main, Function() main.mnuSubMenu.DropDownItems(0)))
+        Return main
+    End Function
+
+    Private Shared Function Names(ByVal view As frmView) As String
+        Return OnUi(view, Function() String.Join(",", view.RKbaseGrid1.Rows.Cast(Of DataGridViewRow)().Select(Function(r) r.Cells("Name").Value)))
+    End Function
+
+    Private Shared Function DbNames() As String
+        Return String.Join(",", Rows(DataDb, "SELECT Name FROM Project ORDER BY ProjectID").Rows.Cast(Of DataRow)().Select(Function(r) r(0)))
+    End Function
+
+    Private Shared Sub Press(ByVal view As frmView, ByVal button As String)
+        Click(view, OnUi(view, Function() view.RKbasePageMgt1.Items(button)))
+    End Sub
+
+    <Fact>
+    Public Sub ViewItem_OpensFrmOfItsAssembly_Registered_BroughtBack_OpensAnewOnceClosed()
+        AddItem("PT", "V", "See projects", New With {.VIEWNAME = "ProjectTracking.Project", .DATA1 = "7"})
+        Dim main As frmMain = ClickViewItem(Nothing)
+        Dim view As frmView = WaitForm(Of frmView)()
+
+        Assert.Equal("ProjectTracking.frmProjectTracking", view.GetType().FullName)
+        Assert.Equal("ProjectTracking.Project", view.ItemProperties("ViewName"))
+        Assert.Equal("Projects", view.ItemProperties("ModuleDir"))
+        Assert.Equal(True, view.ItemProperties("VIEWONLY"))
+        Assert.Same(view, CommonRes.ActiveForms.Forms("frmProjectTracking.7"))
+        OnUi(view, Sub()
+                       Assert.True(view.RKbaseGrid1.ReadOnly)
+                       Assert.False(view.RKbasePageMgt1.Items("btnNew").Enabled OrElse view.RKbasePageMgt1.Items("btnSave").Enabled OrElse view.RKbasePageMgt1.Items("btnDelete").Enabled)
+                       view.WindowState = FormWindowState.Minimized
+                   End Sub)
+
+        ClickViewItem(main)
+        WaitUntil(Function() OnUi(view, Function() view.WindowState) = FormWindowState.Normal, "the view to come back")
+        Assert.Single(OpenForms().OfType(Of frmView)())
+
+        OnUi(view, Sub() view.Close())
+        Assert.False(CommonRes.ActiveForms.Forms.Exist("frmProjectTracking.7"))
+        ClickViewItem(main)
+        Dim again As frmView = WaitForm(Of frmView)(Function(f) f IsNot view)
+        Assert.Same(again, CommonRes.ActiveForms.Forms("frmProjectTracking.7"))
+    End Sub
+
+    <Fact>
+    Public Sub View_ShowsItsTable_WritesNewChangedAndDeletedRows()
+        AddItem("PT", "E", "Projects", New With {.VIEWNAME = "ProjectTracking.Project"})
+        ClickViewItem(Nothing)
+        Dim view As frmView = WaitForm(Of frmView)()
+        Assert.Equal("Alpha,Beta", Names(view))
+
+        Press(view, "btnNew")
+        WaitUntil(Function() OnUi(view, Function() view.RKbasePageMgt1.DS.DataSetMode) = RKbaseCommon.RKbaseDataSet.RKbaseDataSetModes.Insert, "insert mode")
+        OnUi(view, Sub() view.RKbaseGrid1.CurrentRow.Cells("Name").Value = "Gamma")
+        Press(view, "btnSave")
+        WaitUntil(Function() DbNames() = "Alpha,Beta,Gamma", "the new row")
+
+        ' The new row holds the number the server gave it, so a change to it finds it.
+        OnUi(view, Sub() view.RKbaseGrid1.CurrentRow.Cells("Name").Value = "Gamma 2")
+        Press(view, "btnSave")
+        WaitUntil(Function() DbNames() = "Alpha,Beta,Gamma 2", "the changed row")
+
+        OnUi(view, Sub() view.RKbaseGrid1.BindingData.Position = 0)
+        Press(view, "btnDelete")
+        WaitUntil(Function() DbNames() = "Beta,Gamma 2", "the deleted row")
+        Assert.Equal("Beta,Gamma 2", Names(view))
+    End Sub
+
+    <Fact>
+    Public Sub View_ShowsTheSelectOfQueryDef_AndSavesToItsTable()
+        AddItem("PT", "E", "A projects", New With {.VIEWNAME = "ProjectTracking.Project", .QUERY_DEF = "SELECT * FROM Project WHERE Name LIKE 'A%'"})
+        ClickViewItem(Nothing)
+        Dim view As frmView = WaitForm(Of frmView)()
+        Assert.Equal("Alpha", Names(view))
+        Assert.True(view.RKbasePageMgt1.DS.Tables.Contains("Project"))
+
+        OnUi(view, Sub() view.RKbaseGrid1.CurrentRow.Cells("Name").Value = "Alpha 2")
+        Press(view, "btnSave")
+        WaitUntil(Function() DbNames() = "Alpha 2,Beta", "the changed row")
+    End Sub
+
+    <Fact>
+    Public Sub Save_ThatTheServerRefuses_ShowsItsMessage_AndLeavesTheRow()
+        AddItem("PT", "E", "Projects", New With {.VIEWNAME = "ProjectTracking.Project"})
+        ClickViewItem(Nothing)
+        Dim view As frmView = WaitForm(Of frmView)()
+        Exec(DataDb, "DELETE FROM Project WHERE Name = 'Alpha'")
+
+        OnUi(view, Sub() view.RKbaseGrid1.CurrentRow.Cells("Name").Value = "Alpha 2")
+        Press(view, "btnSave")
+        Assert.Contains("Concurrency", AnswerMessage(), StringComparison.OrdinalIgnoreCase)
+        Assert.Equal("Beta", DbNames())
+        Assert.Equal("Alpha 2,Beta", Names(view))
+    End Sub
+End Class
