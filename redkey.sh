@@ -6,8 +6,8 @@ set -euo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all DOTNET_CLI_TELEMETRY_OPTOUT=1 DOTNET_NOLOGO=1
 
-if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null; then
-  apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-complete xvfb >/dev/null
+if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null || ! command -v matchbox-window-manager >/dev/null; then
+  apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-complete xvfb matchbox-window-manager >/dev/null
 fi
 dotnet build RedKey.slnx -nologo -v q
 
@@ -34,7 +34,9 @@ case "${1:-}" in
     mkdir -p data
     start_standin SqlServer 14330 stubs/SqlServer/bin/SqlServer.dll 14330 "$PWD/data"
     cd bin
-    if [ -n "${DISPLAY:-}" ]; then mono Launcher.exe; else xvfb-run -a mono Launcher.exe; fi
+    # On Xvfb a window manager gives the launcher the focus that starts its sign-in.
+    if [ -n "${DISPLAY:-}" ]; then mono Launcher.exe
+    else xvfb-run -a -s "-screen 0 1280x800x24" sh -c 'matchbox-window-manager -use_titlebar no & mono Launcher.exe'; fi
     ;;
   *) echo "usage: $0 test|start"; exit 2 ;;
 esac

@@ -347,6 +347,11 @@ Public Class frmViewGroup
 
     End Sub
 
+    Private Sub frmViewGroup_FormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles MyBase.FormClosing
+        ' Mono closes the master inside the group's own closing; its Closed must not close the group again.
+        RemoveHandler mMasterView.Closed, AddressOf MDIChild_Closed
+    End Sub
+
     Private Sub frmViewGroup_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Closed
         RKbaseCommon.CommonRes.SaveFormPos(Me, "Group_" & RKbaseCommon.CommonRes.GetStr(mProperties("VIEWNAME")))
 

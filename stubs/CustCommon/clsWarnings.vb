@@ -30,7 +30,7 @@ Public Class clsWarnings
         db.ExecuteNonQuery("UPDATE tblMessages SET IsRead=1 WHERE UserUCode=@PARAM0 AND IsRead=0", CommonRes.CurrentUser.UserUCode)
         Dim frmMessages As New Form With {.Name = "frmMessages", .Text = CommonRes.CommonResManager.GetString("strMessages"), .ClientSize = New Size(640, 300)}
         frmMessages.Controls.Add(New DataGridView With {.Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False, .DataSource = rows})
-        frmMessages.Show()
         mTimer_Tick(Nothing, EventArgs.Empty)
+        frmMessages.ShowDialog()
     End Sub
 End Class

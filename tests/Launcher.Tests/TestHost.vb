@@ -45,12 +45,22 @@ Public Module TestHost
         SetSetting("ConnUsers.ConnectionString", ConnectionString(UsersDb))
         SetSetting("ViewsPath", Path.Combine(RepoRoot, "bin", "views"))
         SetSetting("AltViewsPath", Path.Combine(RepoRoot, "bin", "views"))
-        Registry.CurrentUser.DeleteSubKeyTree("SOFTWARE\\LANMEVIO", False)
+        ' Values only: Mono keeps deleted keys in its cache and fails writing them when made again.
+        ClearKey(Registry.CurrentUser.CreateSubKey("SOFTWARE\\LANMEVIO"))
         CommonRes.GlobalSettings.Clear()
         CommonRes.CurrentUser = Nothing
         CommonRes.ActiveForms.Clear()
         CommonRes.MainWindow = Nothing
         ErrHandler.Logging = False
+    End Sub
+
+    Private Sub ClearKey(ByVal key As RegistryKey)
+        For Each name As String In key.GetValueNames()
+            key.DeleteValue(name)
+        Next
+        For Each subName As String In key.GetSubKeyNames()
+            ClearKey(key.OpenSubKey(subName, True))
+        Next
     End Sub
 
     Public Function ConnectionString(ByVal db As String) As String
@@ -167,7 +177,8 @@ Public Module TestHost
         If mUiThread Is Nothing Then Exit Sub
         Dim until As Date = Now.AddSeconds(20)
         Do While mUiThread.IsAlive AndAlso Now < until
-            For Each frm As Form In OpenForms()
+            ' The launcher last: under Mono its closing ends the thread but leaves its other windows open.
+            For Each frm As Form In OpenForms().OrderBy(Function(f) TypeOf f Is Launcher.frmMain)
                 Try
                     If IsMessageBox(frm) Then
                         frm.BeginInvoke(New Action(Sub() frm.DialogResult = If(frm.AcceptButton IsNot Nothing, DialogResult.Yes, DialogResult.OK)))
