@@ -48,6 +48,7 @@ Public Class RKbasePageMgt
     Friend WithEvents Grid As RKbaseGrid
     Friend Holder As RKbaseDynHolder
     Private mAdapter As SqlDataAdapter
+    Private mBuilder As SqlCommandBuilder
     Private mTableName As String
 
     Public Sub New()
@@ -75,15 +76,8 @@ Public Class RKbasePageMgt
     Public Sub Open(ByVal conn As SqlConnection, ByVal sql As String, ByVal tableName As String)
         mTableName = tableName
         mAdapter = New SqlDataAdapter(sql, conn) With {.MissingSchemaAction = MissingSchemaAction.AddWithKey}
-        Dim builder As New SqlCommandBuilder(mAdapter) With {.ConflictOption = ConflictOption.OverwriteChanges}
+        mBuilder = New SqlCommandBuilder(mAdapter) With {.ConflictOption = ConflictOption.OverwriteChanges}
         mAdapter.Fill(DS, tableName)
-        Dim identity As DataColumn = DS.Tables(tableName).Columns.Cast(Of DataColumn)().FirstOrDefault(Function(c) c.AutoIncrement)
-        If identity IsNot Nothing Then
-            ' The server numbers a new row: the insert's batch reads the number back into the row.
-            mAdapter.InsertCommand = builder.GetInsertCommand().Clone()
-            mAdapter.InsertCommand.CommandText &= "; SELECT SCOPE_IDENTITY() AS [" & identity.ColumnName & "]"
-            mAdapter.InsertCommand.UpdatedRowSource = UpdateRowSource.FirstReturnedRecord
-        End If
     End Sub
 
     Public Sub Refill()
@@ -106,6 +100,13 @@ Public Class RKbasePageMgt
         If e.Cancel Then Exit Sub
         Grid.EndEdit()
         Grid.BindingData.EndEdit()
+        Dim identity As DataColumn = DS.Tables(mTableName).Columns.Cast(Of DataColumn)().FirstOrDefault(Function(c) c.AutoIncrement)
+        If identity IsNot Nothing AndAlso mAdapter.InsertCommand Is Nothing Then
+            ' The server numbers a new row: the insert's batch reads the number back into the row.
+            mAdapter.InsertCommand = mBuilder.GetInsertCommand().Clone()
+            mAdapter.InsertCommand.CommandText &= "; SELECT SCOPE_IDENTITY() AS [" & identity.ColumnName & "]"
+            mAdapter.InsertCommand.UpdatedRowSource = UpdateRowSource.FirstReturnedRecord
+        End If
         mAdapter.Update(DS, mTableName)
         ' Mono's grid keeps a blank row beside a new row once it is committed; a reset drops it.
         Grid.BindingData.ResetBindings(False)
