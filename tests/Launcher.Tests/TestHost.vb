@@ -46,7 +46,7 @@ Public Module TestHost
         SetSetting("ViewsPath", Path.Combine(RepoRoot, "bin", "views"))
         SetSetting("AltViewsPath", Path.Combine(RepoRoot, "bin", "views"))
         ' Values only: Mono keeps deleted keys in its cache and fails writing them when made again.
-        ClearKey(Registry.CurrentUser.CreateSubKey("SOFTWARE\\LANMEVIO"))
+        ClearKey("SOFTWARE\\LANMEVIO")
         CommonRes.GlobalSettings.Clear()
         CommonRes.CurrentUser = Nothing
         CommonRes.ActiveForms.Clear()
@@ -54,13 +54,17 @@ Public Module TestHost
         ErrHandler.Logging = False
     End Sub
 
-    Private Sub ClearKey(ByVal key As RegistryKey)
-        For Each name As String In key.GetValueNames()
-            key.DeleteValue(name)
-        Next
-        For Each subName As String In key.GetSubKeyNames()
-            ClearKey(key.OpenSubKey(subName, True))
-        Next
+    ''' <summary>Empties the key and its subkeys, spelled with doubled back slashes as the program
+    ''' spells them: Mono caches each spelling of a key apart.</summary>
+    Private Sub ClearKey(ByVal path As String)
+        Using key As RegistryKey = Registry.CurrentUser.CreateSubKey(path)
+            For Each name As String In key.GetValueNames()
+                key.DeleteValue(name)
+            Next
+            For Each subName As String In key.GetSubKeyNames()
+                ClearKey(path & "\\" & subName)
+            Next
+        End Using
     End Sub
 
     Public Function ConnectionString(ByVal db As String) As String
