@@ -19,6 +19,7 @@ Public Module TestHost
     Private mDatabases As New Dictionary(Of String, String)
     Private mUiThread As Thread
     Private mUiError As Exception
+    Private mMarshal As Control
 
     ''' <summary>The folder that holds RedKey.slnx.</summary>
     Public ReadOnly Property RepoRoot As String
@@ -146,6 +147,8 @@ Public Module TestHost
         mUiError = Nothing
         mUiThread = New Thread(Sub()
                                    Try
+                                       mMarshal = New Control
+                                       mMarshal.CreateControl()
                                        start()
                                    Catch ex As Exception
                                        mUiError = ex
@@ -194,6 +197,8 @@ Public Module TestHost
                 Catch ex As Exception
                 End Try
             Next
+            ' Mono: a launcher closed while its closing asked something leaves the loop waiting for ever.
+            If OpenForms().Count = 0 Then mMarshal.BeginInvoke(New Action(AddressOf Application.ExitThread))
             mUiThread.Join(300)
         Loop
         mUiThread = Nothing
