@@ -6,8 +6,8 @@ set -euo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all DOTNET_CLI_TELEMETRY_OPTOUT=1 DOTNET_NOLOGO=1
 
-if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null || ! command -v matchbox-window-manager >/dev/null; then
-  apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-complete xvfb matchbox-window-manager >/dev/null
+if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null || ! command -v matchbox-window-manager >/dev/null || ! command -v xwininfo >/dev/null; then
+  apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-complete xvfb x11-utils matchbox-window-manager >/dev/null
 fi
 dotnet build RedKey.slnx -nologo -v q
 

@@ -242,13 +242,19 @@ Public Module TestHost
         Return found
     End Function
 
-    ''' <summary>Runs the function on the form's UI thread and returns its result.</summary>
+    ''' <summary>Runs the function on the form's UI thread and returns its result; a window that does
+    ''' not answer in time (Mono drops calls to a closing dialog) fails the test instead of hanging it.</summary>
     Public Function OnUi(Of R)(ByVal frm As Control, ByVal work As Func(Of R)) As R
-        Return CType(frm.Invoke(work), R)
+        Dim pending As IAsyncResult = frm.BeginInvoke(work)
+        If Not pending.AsyncWaitHandle.WaitOne(Timeout) Then Throw New TimeoutException("No answer from " & frm.GetType().Name)
+        Return CType(frm.EndInvoke(pending), R)
     End Function
 
     Public Sub OnUi(ByVal frm As Control, ByVal work As Action)
-        frm.Invoke(work)
+        OnUi(frm, Function()
+                      work()
+                      Return True
+                  End Function)
     End Sub
 
     ''' <summary>Clicks without waiting, for a click may open a modal window.</summary>
