@@ -12,15 +12,7 @@ Public Class AboutBoxRedKey
             lblTitle.Text = .ProductName
             lblVersion.Text = "Version " & .Version.ToString
             lblCopyright.Text = .Copyright
-            Text = "About " & .ProductName
+            SetUpDialog(Me, "About " & .ProductName, New Size(294, 127), btnOK, btnOK, lblTitle, lblVersion, lblCopyright, btnOK)
         End With
-        Controls.AddRange(New Control() {lblTitle, lblVersion, lblCopyright, btnOK})
-        AcceptButton = btnOK
-        CancelButton = btnOK
-        ClientSize = New Size(294, 127)
-        FormBorderStyle = FormBorderStyle.FixedDialog
-        MaximizeBox = False
-        MinimizeBox = False
-        StartPosition = FormStartPosition.CenterParent
     End Sub
 End Class

@@ -15,17 +15,10 @@ Public Class frmChgPassword
     Friend WithEvents btnCancel As New Button With {.Text = "Cancel", .Location = New Point(205, 76), .DialogResult = DialogResult.Cancel}
 
     Public Sub New()
-        Controls.AddRange(New Control() {New Label With {.Text = "New password:", .Location = New Point(12, 15), .AutoSize = True},
-                                         New Label With {.Text = "Confirm password:", .Location = New Point(12, 45), .AutoSize = True},
-                                         txtNewPwd, txtConfirmPwd, btnOK, btnCancel})
-        AcceptButton = btnOK
-        CancelButton = btnCancel
-        ClientSize = New Size(294, 111)
-        FormBorderStyle = FormBorderStyle.FixedDialog
-        MaximizeBox = False
-        MinimizeBox = False
-        StartPosition = FormStartPosition.CenterParent
-        Text = "Change password"
+        SetUpDialog(Me, "Change password", New Size(294, 111), btnOK, btnCancel,
+                    New Label With {.Text = "New password:", .Location = New Point(12, 15), .AutoSize = True},
+                    New Label With {.Text = "Confirm password:", .Location = New Point(12, 45), .AutoSize = True},
+                    txtNewPwd, txtConfirmPwd, btnOK, btnCancel)
     End Sub
 
     Private Sub btnOK_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnOK.Click

@@ -9,15 +9,7 @@ Public Class frmGeneratePassword
     Friend WithEvents btnClose As New Button With {.Text = "Close", .Location = New Point(205, 44), .DialogResult = DialogResult.Cancel}
 
     Public Sub New()
-        Controls.AddRange(New Control() {txtPassword, btnGenerate, btnClose})
-        AcceptButton = btnGenerate
-        CancelButton = btnClose
-        ClientSize = New Size(294, 79)
-        FormBorderStyle = FormBorderStyle.FixedDialog
-        MaximizeBox = False
-        MinimizeBox = False
-        StartPosition = FormStartPosition.CenterParent
-        Text = "Generate password"
+        SetUpDialog(Me, "Generate password", New Size(294, 79), btnGenerate, btnClose, txtPassword, btnGenerate, btnClose)
     End Sub
 
     Private Sub btnGenerate_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnGenerate.Click, Me.Load

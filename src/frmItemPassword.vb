@@ -7,15 +7,7 @@ Public Class frmItemPassword
     Friend WithEvents btnCancel As New Button With {.Text = "Cancel", .Location = New Point(137, 44), .DialogResult = DialogResult.Cancel}
 
     Public Sub New()
-        Controls.AddRange(New Control() {txtPassword, btnOK, btnCancel})
-        AcceptButton = btnOK
-        CancelButton = btnCancel
-        ClientSize = New Size(224, 79)
-        FormBorderStyle = FormBorderStyle.FixedDialog
-        MaximizeBox = False
-        MinimizeBox = False
-        StartPosition = FormStartPosition.CenterParent
-        Text = "Password"
+        SetUpDialog(Me, "Password", New Size(224, 79), btnOK, btnCancel, txtPassword, btnOK, btnCancel)
     End Sub
 
     Private Sub frmItemPassword_Shown(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Shown

@@ -16,15 +16,7 @@ Partial Class frmLogin
         Me.txtPassword = New TextBox With {.Location = New Point(100, 42), .Size = New Size(180, 20), .TabIndex = 1, .UseSystemPasswordChar = True}
         Me.btnOK = New Button With {.Text = "OK", .Location = New Point(124, 76), .Size = New Size(75, 23), .TabIndex = 2}
         Me.btnCancel = New Button With {.Text = "Cancel", .Location = New Point(205, 76), .Size = New Size(75, 23), .TabIndex = 3, .DialogResult = DialogResult.Cancel}
-        Me.Controls.AddRange(New Control() {lblUserName, lblPassword, txtUserName, txtPassword, btnOK, btnCancel})
-        Me.AcceptButton = btnOK
-        Me.CancelButton = btnCancel
-        Me.ClientSize = New Size(294, 111)
-        Me.FormBorderStyle = FormBorderStyle.FixedDialog
-        Me.MaximizeBox = False
-        Me.MinimizeBox = False
-        Me.StartPosition = FormStartPosition.CenterParent
-        Me.Text = "RedKey - Log in"
+        SetUpDialog(Me, "RedKey - Log in", New Size(294, 111), btnOK, btnCancel, lblUserName, lblPassword, txtUserName, txtPassword, btnOK, btnCancel)
     End Sub
 
     Public Sub New()

@@ -12,15 +12,7 @@ Public Class frmResetPassword
     Friend WithEvents btnCancel As New Button With {.Text = "Cancel", .Location = New Point(205, 46), .DialogResult = DialogResult.Cancel}
 
     Public Sub New()
-        Controls.AddRange(New Control() {drdUser, btnOK, btnCancel})
-        AcceptButton = btnOK
-        CancelButton = btnCancel
-        ClientSize = New Size(294, 81)
-        FormBorderStyle = FormBorderStyle.FixedDialog
-        MaximizeBox = False
-        MinimizeBox = False
-        StartPosition = FormStartPosition.CenterParent
-        Text = "Reset password"
+        SetUpDialog(Me, "Reset password", New Size(294, 81), btnOK, btnCancel, drdUser, btnOK, btnCancel)
     End Sub
 
     Private Sub frmResetPassword_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load

@@ -398,6 +398,8 @@ Public Class AdminTests
         Click(main, main.mnuAdminSystemNew)
         Dim sys2 As frmSystem2 = Loaded(Of frmSystem2)(Function(f) f.tblData.Rows.Count > 0)
         Assert.Equal("Projekte", OnUi(sys2, Function() sys2.tblData.Rows(0)("MENU")))
+        Post(sys2, Sub() sys2.Close())
+        WaitUntil(Function() Not sys2.Visible, "the editor to close")
     End Sub
 
     <Fact>
