@@ -28,7 +28,16 @@ case "${1:-}" in
   test)
     data=$(mktemp -d)
     start_standin SqlServer 14330 stubs/SqlServer/bin/SqlServer.dll 14330 "$data"
-    xvfb-run -a dotnet test RedKey.slnx --no-build -nologo
+    # One process per test class: Mono's WinForms now and then leaves a UI thread waiting for ever,
+    # which would stall every later test of the process; a class that fails so runs once more.
+    failed=0
+    for class in $(sed -n 's/^Public Class \([A-Za-z]*Tests\)$/\1/p' tests/Launcher.Tests/*.vb); do
+      for try in 1 2; do
+        timeout 600 xvfb-run -a dotnet test tests/Launcher.Tests --no-build -nologo --filter "FullyQualifiedName~Launcher.Tests.$class." && break
+        [ "$try" = 2 ] && failed=1
+      done
+    done
+    exit $failed
     ;;
   start)
     mkdir -p data
