@@ -6,10 +6,13 @@ set -euo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all DOTNET_CLI_TELEMETRY_OPTOUT=1 DOTNET_NOLOGO=1
 
-if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null || ! command -v matchbox-window-manager >/dev/null || ! command -v xwininfo >/dev/null; then
-  apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-complete xvfb x11-utils matchbox-window-manager >/dev/null
+if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null || ! command -v matchbox-window-manager >/dev/null || ! command -v xwininfo >/dev/null || ! command -v xdotool >/dev/null; then
+  apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-complete xvfb x11-utils xdotool matchbox-window-manager >/dev/null
 fi
 dotnet build RedKey.slnx -nologo -v q
+# The launcher runs on a copy of the Mono runtime named after it: other processes then see it as
+# "Launcher" too (not "mono-sgen"), as OneRunningInstance's search for a second copy needs.
+cp --remove-destination "$(readlink -f "$(command -v mono)")" bin/Launcher
 
 pids=()
 cleanup() { for p in "${pids[@]}"; do kill "$p" 2>/dev/null || true; done; }
@@ -44,8 +47,8 @@ case "${1:-}" in
     start_standin SqlServer 14330 stubs/SqlServer/bin/SqlServer.dll 14330 "$PWD/data"
     cd bin
     # On Xvfb a window manager gives the launcher the focus that starts its sign-in.
-    if [ -n "${DISPLAY:-}" ]; then mono Launcher.exe
-    else xvfb-run -a -s "-screen 0 1280x800x24" sh -c 'matchbox-window-manager -use_titlebar no & mono Launcher.exe'; fi
+    if [ -n "${DISPLAY:-}" ]; then ./Launcher Launcher.exe
+    else xvfb-run -a -s "-screen 0 1280x800x24" sh -c 'matchbox-window-manager -use_titlebar no & ./Launcher Launcher.exe'; fi
     ;;
   *) echo "usage: $0 test|start"; exit 2 ;;
 esac

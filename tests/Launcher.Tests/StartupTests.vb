@@ -200,4 +200,41 @@ Public Class StartupTests
         Dim main As frmMain = StartSignedIn()
         OnUi(main, Sub() Assert.Equal(plain + 2, main.MainMenu.Font.Size))
     End Sub
+
+    <Fact>
+    Public Sub OneRunningInstance_EndsASecondCopyAfterItsMessage()
+        Using key As RegistryKey = Registry.CurrentUser.CreateSubKey("SOFTWARE\\LANMEVIO\\RedKey\\Preferences")
+            key.SetValue("OneRunningInstance", True)
+        End Using
+        Dim first As Process = StartCopy()
+        Dim second As Process = Nothing
+        Try
+            WaitUntil(Function() XDo("search --onlyvisible --name ^RedKey$") <> "", "the first copy's window")
+            second = StartCopy()
+            WaitUntil(Function() XDo("search --onlyvisible --name ^OK$") <> "", "the second copy's message")
+            Assert.False(second.HasExited)
+            XDo("search --onlyvisible --name ^OK$ windowfocus key Return")
+            Assert.True(second.WaitForExit(20000))
+            Assert.False(first.HasExited)
+        Finally
+            For Each copy As Process In {first, second}
+                If copy IsNot Nothing AndAlso Not copy.HasExited Then copy.Kill()
+            Next
+        End Try
+    End Sub
+
+    ''' <summary>Starts a copy of the program as the start command does: bin/Launcher, the Mono
+    ''' runtime under the program's name, runs Launcher.exe with bin's App.config.</summary>
+    Private Shared Function StartCopy() As Process
+        Dim bin As String = Path.Combine(RepoRoot, "bin")
+        Return Process.Start(New ProcessStartInfo(Path.Combine(bin, "Launcher"), "Launcher.exe") With {.WorkingDirectory = bin, .UseShellExecute = False})
+    End Function
+
+    ''' <summary>Runs xdotool with the arguments and returns what it printed.</summary>
+    Private Shared Function XDo(ByVal arguments As String) As String
+        Dim p As Process = Process.Start(New ProcessStartInfo("xdotool", arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim output As String = p.StandardOutput.ReadToEnd()
+        p.WaitForExit()
+        Return output.Trim()
+    End Function
 End Class
