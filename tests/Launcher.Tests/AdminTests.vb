@@ -4,15 +4,7 @@ Imports Launcher
 ''' <summary>Issue 6: the Admin and Help menus: user manager and rights, passwords, preferences,
 ''' global preferences, system tables, slide show, error log switch, about and help.</summary>
 Public Class AdminTests
-    Implements IDisposable
-
-    Public Sub New()
-        Reset()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        StopUi()
-    End Sub
+    Inherits UiTest
 
     ''' <summary>Waits for the form once its Load has run (done tells by what Load leaves).</summary>
     Private Shared Function Loaded(Of T As Form)(ByVal done As Func(Of T, Boolean)) As T

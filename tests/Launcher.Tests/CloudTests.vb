@@ -5,7 +5,7 @@ Imports Microsoft.Win32
 
 ''' <summary>Issue 8: cloud deployment (updates, view files, updater) through the deploy stand-in, and messaging.</summary>
 Public Class CloudTests
-    Implements IDisposable
+    Inherits UiTest
 
     Private Const Client As String = "CloudTest"
     ''' <summary>The deploy stand-in's folder: the client's files are under Client.</summary>
@@ -16,12 +16,11 @@ Public Class CloudTests
     Private mService As Process
 
     Public Sub New()
-        Reset()
         Directory.CreateDirectory(Path.Combine(mServed, Client))
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        StopUi()
+    Public Overrides Sub Dispose()
+        MyBase.Dispose()
         If mService IsNot Nothing Then mService.Kill()
         Directory.Delete(mServed, True)
         If Directory.Exists(mClientFolder) Then Directory.Delete(mClientFolder, True)

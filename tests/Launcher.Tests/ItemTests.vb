@@ -4,12 +4,11 @@ Imports Microsoft.Win32
 
 ''' <summary>Issue 4: programs, reports, password items, item properties, postings, tools, task list, toolbar.</summary>
 Public Class ItemTests
-    Implements IDisposable
+    Inherits UiTest
 
     Private ReadOnly mFolder As String = Path.Combine(Path.GetTempPath(), "ItemTests" & Process.GetCurrentProcess().Id)
 
     Public Sub New()
-        Reset()
         Directory.CreateDirectory(mFolder)
         ' Items loaded without a folder of their own get AltViewsPath as ASMDIR.
         SetSetting("AltViewsPath", mFolder)
@@ -18,8 +17,8 @@ Public Class ItemTests
         AddRow(DataDb, "tblPostings", New With {.PostDate = Now, .PostName = "Bob", .ItemCounter = 2, .UserName = "x"})
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        StopUi()
+    Public Overrides Sub Dispose()
+        MyBase.Dispose()
         Directory.Delete(mFolder, True)
     End Sub
 

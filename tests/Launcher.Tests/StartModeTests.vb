@@ -2,15 +2,7 @@ Imports Launcher
 
 ''' <summary>Issue 7: command-line actions, the start screen, custom mode, role-based window, login actions.</summary>
 Public Class StartModeTests
-    Implements IDisposable
-
-    Public Sub New()
-        Reset()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        StopUi()
-    End Sub
+    Inherits UiTest
 
     ''' <summary>The TeamViewer ids that the RemoteSupport program (stubs/RemoteSupport) logged, in order.</summary>
     Private Shared Function SupportSessions() As String()

@@ -3,15 +3,7 @@ Imports Microsoft.Win32
 
 ''' <summary>Issue 2: start, sign-in, the module tree and menus, the File menu.</summary>
 Public Class StartupTests
-    Implements IDisposable
-
-    Public Sub New()
-        Reset()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        StopUi()
-    End Sub
+    Inherits UiTest
 
     Private Shared Function MenuTexts(ByVal main As frmMain, ByVal menu As ToolStripMenuItem) As String
         Return OnUi(main, Function() String.Join("|", menu.DropDownItems.Cast(Of ToolStripItem)().Select(Function(i) If(TypeOf i Is ToolStripSeparator, "-", i.Text))))

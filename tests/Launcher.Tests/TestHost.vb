@@ -309,3 +309,16 @@ Public Module TestHost
     End Function
 #End Region
 End Module
+
+''' <summary>The base of every test class: each test starts with Reset and ends with StopUi.</summary>
+Public MustInherit Class UiTest
+    Implements IDisposable
+
+    Public Sub New()
+        Reset()
+    End Sub
+
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
+        StopUi()
+    End Sub
+End Class

@@ -4,10 +4,9 @@ Imports RKbaseControlLib
 
 ''' <summary>Issue 5: a view group (stubs/ProjectTracking's group definition) and Help > Create support ticket.</summary>
 Public Class ViewGroupTests
-    Implements IDisposable
+    Inherits UiTest
 
     Public Sub New()
-        Reset()
         AddModule("PT", "Projects")
         For Each view As String In {"Project", "ProjectTask", "TaskNote", "MaintenanceRequest"}
             AddRow(UsersDb, "APPMGR", New With {.MENU = view & " list", .FUNCTION = "E", .MODULE = "PT", .VIEWNAME = "ProjectTracking." & view})
@@ -16,10 +15,6 @@ Public Class ViewGroupTests
         Exec(DataDb, "INSERT INTO Project (Name) VALUES ('Alpha'), ('Beta')")
         Exec(DataDb, "INSERT INTO ProjectTask (ProjectID, Name) VALUES (2, 'B1'), (1, 'A1'), (2, 'B2')")
         Exec(DataDb, "INSERT INTO TaskNote (TaskID, Note) VALUES (1, 'on B1'), (2, 'on A1')")
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        StopUi()
     End Sub
 
     Private Shared Function OpenGroup(Optional ByVal main As frmMain = Nothing) As frmViewGroup

@@ -3,16 +3,11 @@ Imports RKbaseControlLib
 
 ''' <summary>Issue 4, the views: a view item opens its assembly's frmView, which shows and writes its rows.</summary>
 Public Class ViewTests
-    Implements IDisposable
+    Inherits UiTest
 
     Public Sub New()
-        Reset()
         AddModule("PT", "Projects")
         Exec(DataDb, "INSERT INTO Project (Name) VALUES ('Alpha'), ('Beta')")
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        StopUi()
     End Sub
 
     ''' <summary>Signs in, selects the Projects module and clicks its view item.</summary>
