@@ -415,8 +415,7 @@ Public Class AdminTests
 
     ''' <summary>Of the named windows, the one highest in the X stacking order (xwininfo lists top first).</summary>
     Private Shared Function TopWindow(ByVal ParamArray titles() As String) As String
-        Dim p As Process = Process.Start(New ProcessStartInfo("xwininfo", "-root -children") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        Return p.StandardOutput.ReadToEnd().Split(ChrW(10)).Select(Function(l) titles.FirstOrDefault(Function(t) l.Contains("""" & t & """"))).FirstOrDefault(Function(t) t IsNot Nothing)
+        Return RunTool("xwininfo", "-root -children").Split(ChrW(10)).Select(Function(l) titles.FirstOrDefault(Function(t) l.Contains("""" & t & """"))).FirstOrDefault(Function(t) t IsNot Nothing)
     End Function
 
     <Fact>

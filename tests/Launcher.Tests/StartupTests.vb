@@ -201,11 +201,11 @@ Public Class StartupTests
         Dim first As Process = StartCopy()
         Dim second As Process = Nothing
         Try
-            WaitUntil(Function() XDo("search --onlyvisible --name ^RedKey$") <> "", "the first copy's window")
+            WaitUntil(Function() RunTool("xdotool", "search --onlyvisible --name ^RedKey$") <> "", "the first copy's window")
             second = StartCopy()
-            WaitUntil(Function() XDo("search --onlyvisible --name ^OK$") <> "", "the second copy's message")
+            WaitUntil(Function() RunTool("xdotool", "search --onlyvisible --name ^OK$") <> "", "the second copy's message")
             Assert.False(second.HasExited)
-            XDo("search --onlyvisible --name ^OK$ windowfocus key Return")
+            RunTool("xdotool", "search --onlyvisible --name ^OK$ windowfocus key Return")
             Assert.True(second.WaitForExit(20000))
             Assert.False(first.HasExited)
         Finally
@@ -220,13 +220,5 @@ Public Class StartupTests
     Private Shared Function StartCopy() As Process
         Dim bin As String = Path.Combine(RepoRoot, "bin")
         Return Process.Start(New ProcessStartInfo(Path.Combine(bin, "Launcher"), "Launcher.exe") With {.WorkingDirectory = bin, .UseShellExecute = False})
-    End Function
-
-    ''' <summary>Runs xdotool with the arguments and returns what it printed.</summary>
-    Private Shared Function XDo(ByVal arguments As String) As String
-        Dim p As Process = Process.Start(New ProcessStartInfo("xdotool", arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        Dim output As String = p.StandardOutput.ReadToEnd()
-        p.WaitForExit()
-        Return output.Trim()
     End Function
 End Class

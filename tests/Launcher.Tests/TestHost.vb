@@ -271,6 +271,15 @@ Public Module TestHost
         frm.BeginInvoke(work)
     End Sub
 
+    ''' <summary>Runs an X tool (xwininfo, xdotool) with the arguments and returns what it printed.</summary>
+    Public Function RunTool(ByVal program As String, ByVal arguments As String) As String
+        Using p As Process = Process.Start(New ProcessStartInfo(program, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Dim output As String = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Return output
+        End Using
+    End Function
+
     Private Function MessageText(ByVal box As Form) As String
         Dim field As FieldInfo = box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
         Return If(field Is Nothing, box.Text, CStr(field.GetValue(box)))
