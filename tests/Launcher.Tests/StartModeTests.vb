@@ -48,13 +48,17 @@ Public Class StartModeTests
     End Sub
 
     <Fact>
-    Public Sub StartScreen_WithConfiguredUser_OpensSignedInLauncher()
+    Public Sub StartScreen_WithConfiguredUser_OpensSignedInLauncher_FileExitEnds()
         UseStartScreen(True)
         StartLauncher()
         Dim main As frmMain = OpenLauncherFromStartScreen()
         WaitUntil(Function() OnUi(main, Function() main.mnuFileDisconnect.Enabled), "the sign-in")
         Assert.Equal({"Admin", "admin"}, {main.UserName, main.Password})
         Assert.Empty(OpenForms().OfType(Of frmLogin)())
+
+        Click(main, main.mnuFileExit)
+        AnswerMessage(DialogResult.Yes)
+        Assert.True(UiEnded())
     End Sub
 
     <Fact>
