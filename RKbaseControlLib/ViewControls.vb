@@ -14,6 +14,14 @@ Public Class RKbaseGrid
         AllowUserToAddRows = False
         AllowUserToDeleteRows = False
     End Sub
+
+    ''' <summary>A click on a row's header makes that row the current one, which Delete removes
+    ''' (Mono's grid only marks it).</summary>
+    Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
+        MyBase.OnMouseDown(e)
+        Dim hit As HitTestInfo = HitTest(e.X, e.Y)
+        If hit.Type = DataGridViewHitTestType.RowHeader AndAlso hit.RowIndex >= 0 Then BindingData.Position = hit.RowIndex
+    End Sub
 End Class
 
 ''' <summary>The panel that holds a view's controls; EditMode is on while a record is changed or added.</summary>

@@ -702,6 +702,9 @@ Public Class frmMain
         ' Rebuilt on every opening from the current module's view items, keeping each Name so
         ' SubMenuItem_Click receives the counter.
         ContextMenu1.Items.Clear()
+        ' Under Mono a right click opens the menu inside AfterSelect's DoEvents, before that reads
+        ' the clicked node's views: they are read here.
+        If tvModules.SelectedNode IsNot Nothing AndAlso tvModules.SelectedNode.Tag IsNot Nothing Then GetModuleMenu(CType(tvModules.SelectedNode.Tag, CommonRes.ModuleData))
         Dim myMenu As ToolStripMenuItem
         If mnuSubMenu.Visible Then
             For Each myMenu In mnuSubMenu.DropDownItems.OfType(Of ToolStripMenuItem)()

@@ -274,6 +274,8 @@ Public Class frmViewGroup
                 If Child.Name = e.Button.Tag Then
                     Child.Focus()
                     Me.ActivateMdiChild(Child)
+                    ' Mono raises Activated only the first time a child is brought forward so.
+                    MDIChild_Activated(Child, EventArgs.Empty)
                 End If
             Next
         Else
@@ -333,7 +335,8 @@ Public Class frmViewGroup
                 ' Closing the master closes the whole group, while closing a dependent view only
                 ' removes its button.
                 If mMasterView.Name = CType(sender, RKbaseControlLib.frmView).Name Then
-                    Me.Close()
+                    ' Once the master's own close has ended, for Mono still works on the group in it.
+                    Me.BeginInvoke(New MethodInvoker(AddressOf Me.Close))
                 End If
                 ' Leaving the loop at once avoids enumerating Buttons after one has been removed.
                 Exit For

@@ -109,6 +109,7 @@ Public Class StartupTests
     Public Sub SelectingModule_BuildsMenusFromRights_StatusShowsView_ContextMenuListsViews()
         Dim other As Integer = AddModule("XX", "Other")
         Exec(UsersDb, "UPDATE APPMGR SET SEQ_NUM = 0 WHERE [COUNTER] = @p0", other)
+        AddItem("XX", "E", "Other view", New With {.VIEWNAME = "ProjectTracking.Project"})
         AddModule("PT", "Projects")
         AddItem("PT", "E", "Edit projects", New With {.VIEWNAME = "ProjectTracking.Project"})
         AddItem("PT", "V", "See projects", New With {.VIEWNAME = "ProjectTracking.Project"})
@@ -132,10 +133,13 @@ Public Class StartupTests
                        Assert.True(main.mnuProgram.Available AndAlso main.mnuPosting.Available)
                        GetType(ToolStripItem).GetMethod("OnMouseHover", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(monthly.DropDownItems(0), {EventArgs.Empty})
                        Assert.Equal("report: jan.rpt, query:select 1", main.ToolStripStatusLabel1.Text)
-                       main.ContextMenu1.Show(main, Point.Empty)
-                       Assert.Equal({"Edit projects", "See projects"}, main.ContextMenu1.Items.Cast(Of ToolStripItem)().Select(Function(i) i.Text).ToArray())
-                       main.ContextMenu1.Close()
+                       main.tvModules.SelectedNode = main.tvModules.Nodes(0)
                    End Sub)
+        ' A right click on another module's node lists that module's views.
+        XClick(main.tvModules, OnUi(main, Function() main.tvModules.Nodes(1).Bounds.Location + New Size(5, 5)), 3)
+        WaitUntil(Function() OnUi(main, Function() main.ContextMenu1.Visible), "the context menu")
+        Assert.Equal({"Edit projects", "See projects"}, OnUi(main, Function() main.ContextMenu1.Items.Cast(Of ToolStripItem)().Select(Function(i) i.Text).ToArray()))
+        OnUi(main, Sub() main.ContextMenu1.Close())
     End Sub
 
     <Fact>

@@ -280,6 +280,13 @@ Public Module TestHost
         End Using
     End Function
 
+    ''' <summary>Clicks the point of the control with the X pointer, as a user does (button 3: right):
+    ''' some of Mono's faults show only so.</summary>
+    Public Sub XClick(ByVal ctl As Control, ByVal p As Point, Optional ByVal button As Integer = 1)
+        Dim onScreen As Point = OnUi(ctl, Function() ctl.PointToScreen(p))
+        RunTool("xdotool", $"mousemove {onScreen.X} {onScreen.Y} click {button}")
+    End Sub
+
     Private Function MessageText(ByVal box As Form) As String
         Dim field As FieldInfo = box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
         Return If(field Is Nothing, box.Text, CStr(field.GetValue(box)))

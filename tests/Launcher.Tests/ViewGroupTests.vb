@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports Launcher
 Imports RKbaseControlLib
 
@@ -7,6 +6,9 @@ Public Class ViewGroupTests
     Inherits UiTest
 
     Public Sub New()
+        ' As the start command runs the launcher: in bin/, with the shipped relative ViewsPath.
+        Environment.CurrentDirectory = Path.Combine(RepoRoot, "bin")
+        SetSetting("ViewsPath", Xml.Linq.XDocument.Load(Path.Combine(RepoRoot, "src", "App.config")).Descendants("add").Single(Function(a) a.@key = "ViewsPath").@value)
         AddModule("PT", "Projects")
         For Each view As String In {"Project", "ProjectTask", "TaskNote", "MaintenanceRequest"}
             AddRow(UsersDb, "APPMGR", New With {.MENU = view & " list", .FUNCTION = "E", .MODULE = "PT", .VIEWNAME = "ProjectTracking." & view})
@@ -35,19 +37,8 @@ Public Class ViewGroupTests
         Return OnUi(group, Function() String.Join(",", group.ToolBar1.Buttons.Cast(Of ToolBarButton)().Select(Function(b) b.Text & If(b.Pushed, "*", ""))))
     End Function
 
-    ''' <summary>Clicks the toolbar button as the mouse does.</summary>
-    Private Shared Sub ClickButton(ByVal group As frmViewGroup, ByVal index As Integer)
-        Post(group, Sub()
-                        Dim r As Rectangle = group.ToolBar1.Buttons(index).Rectangle
-                        Dim args As New MouseEventArgs(MouseButtons.Left, 1, r.X + r.Width \ 2, r.Y + r.Height \ 2, 0)
-                        For Each handler As String In {"OnMouseDown", "OnMouseUp"}
-                            GetType(Control).GetMethod(handler, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(group.ToolBar1, {args})
-                        Next
-                    End Sub)
-    End Sub
-
     Private Shared Sub Activate(ByVal group As frmViewGroup, ByVal index As Integer, ByVal name As String)
-        ClickButton(group, index)
+        XClick(group.ToolBar1, OnUi(group, Function() group.ToolBar1.Buttons(index).Rectangle.Location + New Size(8, 8)))
         WaitUntil(Function() OnUi(group, Function() group.ActiveMdiChild.Name) = "ProjectTracking." & name, name & " in front")
     End Sub
 
@@ -84,15 +75,20 @@ Public Class ViewGroupTests
         Assert.Equal("B1", Current(tasks, "Name"))
         Activate(group, 2, "TaskNote")
         Assert.Equal("on B1", Current(notes, "Note"))
+        ' And each time again.
+        Activate(group, 0, "Project")
+        OnUi(master, Sub() master.RKbaseGrid1.BindingData.Position = 0)
+        Activate(group, 1, "ProjectTask")
+        Assert.Equal("A1", Current(tasks, "Name"))
 
         OnUi(tasks, Sub()
                         tasks.RKbaseGrid1.CurrentCell = tasks.RKbaseGrid1.CurrentRow.Cells("Name")
                         tasks.RKbaseGrid1.BeginEdit(False)
                     End Sub)
         Activate(group, 0, "Project")
-        OnUi(master, Sub() master.RKbaseGrid1.BindingData.Position = 0)
+        OnUi(master, Sub() master.RKbaseGrid1.BindingData.Position = 1)
         Activate(group, 1, "ProjectTask")
-        Assert.Equal("B1", Current(tasks, "Name"))
+        Assert.Equal("A1", Current(tasks, "Name"))
     End Sub
 
     <Fact>
@@ -129,11 +125,15 @@ Public Class ViewGroupTests
         Assert.Equal("Projects*,TaskNote list", Pushed(group))
 
         OnUi(group, Sub() group.SetBounds(30, 40, 700, 500))
-        Dim master As frmView = View(group, "Project")
-        OnUi(master, Sub() master.Close())
+        ' The close button of the maximized master, at the group's top right; the first click
+        ' brings the group forward, as a window manager would.
+        XClick(group, OnUi(group, Function() group.PointToClient(New Point(group.Right - 16, group.Top + 8))))
+        RunTool("xdotool", "click 1")
         WaitUntil(Function() group.IsDisposed, "the group to close")
+        Dim main As frmMain = OpenForms().OfType(Of frmMain)().Single()
+        Assert.Equal({"frmMain"}, OnUi(main, Function() OpenForms().Select(Function(f) f.GetType().Name).ToArray()))
 
-        group = OpenGroup(OpenForms().OfType(Of frmMain)().Single())
+        group = OpenGroup(main)
         Assert.Equal(New Rectangle(30, 40, 700, 500), OnUi(group, Function() group.Bounds))
     End Sub
 

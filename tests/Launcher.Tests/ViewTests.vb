@@ -79,7 +79,8 @@ Public Class ViewTests
         Press(view, "btnSave")
         WaitUntil(Function() DbNames() = "Alpha,Beta,Gamma 2", "the changed row")
 
-        OnUi(view, Sub() view.RKbaseGrid1.BindingData.Position = 0)
+        ' The row that a click on its header marks is the one deleted.
+        XClick(view.RKbaseGrid1, OnUi(view, Function() view.RKbaseGrid1.GetCellDisplayRectangle(-1, 0, False).Location + New Size(5, 5)))
         Press(view, "btnDelete")
         WaitUntil(Function() DbNames() = "Beta,Gamma 2", "the deleted row")
         Assert.Equal("Beta,Gamma 2", Names(view))
