@@ -14,14 +14,17 @@ Public Class frmSystem
     Protected msKey As String = "COUNTER"
     Protected mbIdentity As Boolean = True
     Friend tblData As New DataTable
-    Friend grdData As New DataGridView With {.Dock = DockStyle.Fill}
+    ''' <summary>New adds a row, as a view's toolbar does: the grid's own new-row line misplaces
+    ''' typed text or fails in BeginEdit under Mono.</summary>
+    Friend grdData As New DataGridView With {.Dock = DockStyle.Fill, .AllowUserToAddRows = False}
+    Friend WithEvents btnNew As New Button With {.Text = "New"}
     Friend WithEvents btnOK As New Button With {.Text = "OK"}
     Friend WithEvents btnCancel As New Button With {.Text = "Cancel"}
     Private mAdapter As SqlDataAdapter
 
     Public Sub New()
         Dim pnlButtons As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .Height = 32, .FlowDirection = FlowDirection.RightToLeft}
-        pnlButtons.Controls.AddRange(New Control() {btnCancel, btnOK})
+        pnlButtons.Controls.AddRange(New Control() {btnCancel, btnOK, btnNew})
         Controls.AddRange(New Control() {grdData, pnlButtons})
         CancelButton = btnCancel
         ClientSize = New Size(800, 500)
@@ -59,6 +62,12 @@ Public Class frmSystem
         Catch ex As Exception
             ErrHandler.ShowErr(ex, "")
         End Try
+    End Sub
+
+    Private Sub btnNew_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnNew.Click
+        tblData.Rows.Add(tblData.NewRow())
+        ' Moves to the new row, the last, as a view's New does.
+        BindingContext(tblData).Position = BindingContext(tblData).Count - 1
     End Sub
 
     Private Sub btnCancel_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnCancel.Click

@@ -983,8 +983,9 @@ Partial Public Class frmUsersProp
         Else
             bFlag = False
         End If
-        ' Read-only menus are drawn in italics. Category nodes have no Tag and draw normally.
-        If bFlag Then e.Node.NodeFont = New Font(tvModules.Font, FontStyle.Italic) Else e.Node.NodeFont = Nothing
+        ' Read-only menus are drawn in italics. Category nodes have no Tag and draw normally. The font
+        ' is set only when it changes: under Mono setting it paints the node again, without end.
+        If bFlag <> (e.Node.NodeFont IsNot Nothing) Then e.Node.NodeFont = If(bFlag, New Font(tvModules.Font, FontStyle.Italic), Nothing)
         e.DrawDefault = True
     End Sub
 
