@@ -60,6 +60,26 @@ Public Class AdminTests
         Return AddRow(UsersDb, "tblUsers", New With {.GroupUCode = 1, .UserName = userName, .UserFullName = userName, .EmployeeID = 1, .Salt = "s1", .Password = PasswordHelper.CreatePassword(password, "s1")})
     End Function
 
+    ''' <summary>Clicks the point of the control (client coordinates) through X, as a user's mouse does.</summary>
+    Private Shared Sub XClick(ByVal ctl As Control, ByVal pt As Point, Optional ByVal button As Integer = 1)
+        Dim onScreen As Point = OnUi(ctl, Function() ctl.PointToScreen(pt))
+        RunTool("xdotool", $"mousemove {onScreen.X} {onScreen.Y} click {button}")
+    End Sub
+
+    ''' <summary>Through X as a user does: clicks the editor's New, then the column's cell of the new
+    ''' row, and types the text (a tab moves to the next cell); returns once the grid shows it all.</summary>
+    Private Shared Sub TypeNewRow(ByVal editor As frmSystem, ByVal column As String, ByVal text As String)
+        Dim grid As DataGridView = editor.grdData
+        Dim row As Integer = OnUi(grid, Function() editor.tblData.Rows.Count)
+        RunTool("xdotool", "search --onlyvisible --name ^New$ mousemove --window %1 5 5 click 1")
+        WaitUntil(Function() OnUi(grid, Function() grid.Rows.Count > row), "the new row")
+        Dim cell As Rectangle = OnUi(grid, Function() grid.GetCellDisplayRectangle(grid.Columns(column).Index, row, False))
+        XClick(grid, New Point(cell.X + 5, cell.Y + 5))
+        RunTool("xdotool", $"type --delay 20 ""{text}""")
+        Dim parts() As String = text.Split(ControlChars.Tab)
+        WaitUntil(Function() OnUi(grid, Function() grid.CurrentCell.ColumnIndex = grid.Columns(column).Index + parts.Length - 1 AndAlso CStr(grid.CurrentCell.EditedFormattedValue) = parts.Last()), "the typed row")
+    End Sub
+
     <Fact>
     Public Sub UserManager_RechecksPassword_WrongAsksAgain_CancelOpensNothing_ListsUsersAndGroups_SavesWithoutMenus_ExitCloses()
         Dim main As frmMain = StartSignedIn()
@@ -145,7 +165,19 @@ Public Class AdminTests
         OnUi(prop, Sub() tv.SelectedNode = hoursNode)
         Raise(tv, "OnKeyUp", New KeyEventArgs(Keys.Space))
         Assert.Equal(6, OnUi(prop, Function() hoursNode.ImageIndex))
-        OnUi(prop, Sub() prop.mnuReadOnly.PerformClick())
+        ' Under Mono a NodeFont set on every draw repainted the tree without end, and no menu opened.
+        Dim draws As Integer
+        OnUi(prop, Sub() AddHandler tv.DrawNode, Sub() draws += 1)
+        Threading.Thread.Sleep(1000)
+        Dim settled As Integer = draws
+        Threading.Thread.Sleep(1000)
+        Assert.Equal(settled, draws)
+        Dim box As Rectangle = OnUi(prop, Function() hoursNode.Bounds)
+        XClick(tv, New Point(box.X + 5, box.Y + box.Height \ 2), 3)
+        WaitUntil(Function() OnUi(prop, Function() prop.cmsToMenus.Visible), "the Read only menu")
+        box = OnUi(prop, Function() prop.mnuReadOnly.Bounds)
+        XClick(prop.cmsToMenus, New Point(box.X + 20, box.Y + box.Height \ 2))
+        WaitUntil(Function() OnUi(prop, Function() hoursNode.NodeFont IsNot Nothing AndAlso hoursNode.NodeFont.Italic), "the read-only menu in italics")
         Click(prop.btnOK)
         WaitUntil(Function() Names(users.lvGroups) = "Admin|Clerks", "the new group in the list")
 
@@ -359,10 +391,8 @@ Public Class AdminTests
         Dim main As frmMain = StartSignedIn()
         Click(main, main.mnuGlobalPref)
         Dim dlg As frmGlobalPrefernces = Loaded(Of frmGlobalPrefernces)(Function(f) f.tblData.Rows.Count > 0)
-        OnUi(dlg, Sub()
-                      dlg.tblData.Rows(0)("Value") = "Acme"
-                      dlg.tblData.Rows.Add("SystemTitle", "Acme Desk")
-                  End Sub)
+        OnUi(dlg, Sub() dlg.tblData.Rows(0)("Value") = "Acme")
+        TypeNewRow(dlg, "Name", "SystemTitle" & vbTab & "Acme Desk")
         Click(dlg.btnOK)
         WaitUntil(Function() Not dlg.Visible, "the dialog to close")
         StopUi()
@@ -374,22 +404,25 @@ Public Class AdminTests
     End Sub
 
     <Fact>
-    Public Sub System_AfterRecheck_EditsAppmgr_TreeShowsItAfterNewSignIn_SystemNewSameRows()
+    Public Sub System_AfterRecheck_AddsTypedModule_TreeShowsItAfterNewSignIn_SystemNewSameRows()
         AddModule("PT", "Projects")
         Dim main As frmMain = StartSignedIn()
         Click(main, main.mnuAdminSystem)
         EnterPassword("admin")
         Dim sys As frmSystem = Loaded(Of frmSystem)(Function(f) f.tblData.Rows.Count > 0)
-        OnUi(sys, Sub() sys.tblData.Rows(0)("MENU") = "Projekte")
+        ' Under Mono the grid's own new-row line put typed text into another row or failed in BeginEdit.
+        TypeNewRow(sys, "MENU", "Finance" & vbTab & vbTab & "0" & vbTab & "FI" & vbTab & vbTab & "2")
         Click(sys.btnOK)
         WaitUntil(Function() sys.IsDisposed, "the editor to close")
+        ' The rights dialog of an existing group updates only the rows it has: the Admin group's is made here.
+        Exec(UsersDb, "INSERT INTO tblGroups2Modules SELECT 1, [COUNTER], 'F' FROM APPMGR WHERE MENU = 'Finance'")
         Click(main, main.mnuFileLogDiffUser)
         LogIn("Admin", "admin")
-        WaitUntil(Function() OnUi(main, Function() main.tvModules.Nodes.Count = 1 AndAlso main.tvModules.Nodes(0).Text = "Projekte"), "the renamed module")
+        WaitUntil(Function() OnUi(main, Function() String.Join("|", main.tvModules.Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text))) = "Projects|Finance", "the new module")
 
         Click(main, main.mnuAdminSystemNew)
         Dim sys2 As frmSystem2 = Loaded(Of frmSystem2)(Function(f) f.tblData.Rows.Count > 0)
-        Assert.Equal("Projekte", OnUi(sys2, Function() sys2.tblData.Rows(0)("MENU")))
+        Assert.Equal("Projects|Finance", OnUi(sys2, Function() String.Join("|", sys2.tblData.Rows.Cast(Of DataRow)().Select(Function(r) r("MENU")))))
         Post(sys2, Sub() sys2.Close())
         WaitUntil(Function() Not sys2.Visible, "the editor to close")
     End Sub
