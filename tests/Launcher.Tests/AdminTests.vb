@@ -60,12 +60,6 @@ Public Class AdminTests
         Return AddRow(UsersDb, "tblUsers", New With {.GroupUCode = 1, .UserName = userName, .UserFullName = userName, .EmployeeID = 1, .Salt = "s1", .Password = PasswordHelper.CreatePassword(password, "s1")})
     End Function
 
-    ''' <summary>Clicks the point of the control (client coordinates) through X, as a user's mouse does.</summary>
-    Private Shared Sub XClick(ByVal ctl As Control, ByVal pt As Point, Optional ByVal button As Integer = 1)
-        Dim onScreen As Point = OnUi(ctl, Function() ctl.PointToScreen(pt))
-        RunTool("xdotool", $"mousemove {onScreen.X} {onScreen.Y} click {button}")
-    End Sub
-
     ''' <summary>Through X as a user does: clicks the editor's New, then the column's cell of the new
     ''' row, and types the text (a tab moves to the next cell); returns once the grid shows it all.</summary>
     Private Shared Sub TypeNewRow(ByVal editor As frmSystem, ByVal column As String, ByVal text As String)
