@@ -65,7 +65,7 @@ Public Class AdminTests
     Private Shared Sub TypeNewRow(ByVal editor As frmSystem, ByVal column As String, ByVal text As String)
         Dim grid As DataGridView = editor.grdData
         Dim row As Integer = OnUi(grid, Function() editor.tblData.Rows.Count)
-        RunTool("xdotool", "search --onlyvisible --name ^New$ mousemove --window %1 5 5 click 1")
+        XClick(editor.btnNew, New Point(5, 5))
         WaitUntil(Function() OnUi(grid, Function() grid.Rows.Count > row), "the new row")
         Dim cell As Rectangle = OnUi(grid, Function() grid.GetCellDisplayRectangle(grid.Columns(column).Index, row, False))
         XClick(grid, New Point(cell.X + 5, cell.Y + 5))
