@@ -153,7 +153,8 @@ Partial Public Class CommonRes
         End Select
     End Function
 
-    Private Shared Function RightsValue(ByVal rights As String) As Integer
+    ''' <summary>The option bits of a rights letter: No 1, Read 2, Update 4, Delete 8, Add 16.</summary>
+    Public Shared Function RightsValue(ByVal rights As String) As Integer
         Select Case rights
             Case "R" : Return 2
             Case "U" : Return 4
@@ -167,9 +168,14 @@ Partial Public Class CommonRes
         End Select
     End Function
 
-    ''' <summary>The current user's rights on the module the item belongs to.</summary>
+    ''' <summary>The current user's rights on the module the item belongs to; "R" for a menu that no
+    ''' row of the user or the group allows ("Y") and one marks read-only ("R").</summary>
     Public Shared Function GetModuleRights(ByVal itemCounter As Integer) As String
-        Dim moduleCounter As Object = MSSqlHelper.UserDbGlobalMSSqlHelper.ExecuteScalar(
+        Dim db As MSSqlHelper = MSSqlHelper.UserDbGlobalMSSqlHelper
+        Dim userMenu As String = GetStr(db.ExecuteScalar("SELECT [MenuAllowed] FROM tblUsers2Menus WHERE [UserUCode]=@PARAM0 AND [COUNTER]=@PARAM1", CurrentUser.UserUCode, itemCounter))
+        Dim groupMenu As String = GetStr(db.ExecuteScalar("SELECT [MenuAllowed] FROM tblGroups2Menus WHERE [GroupUCode]=@PARAM0 AND [COUNTER]=@PARAM1", CurrentUser.UserGroupUCode, itemCounter))
+        If userMenu <> "Y" AndAlso groupMenu <> "Y" AndAlso (userMenu = "R" OrElse groupMenu = "R") Then Return "R"
+        Dim moduleCounter As Object = db.ExecuteScalar(
             "SELECT TOP 1 [COUNTER] FROM APPMGR WHERE [MODULE]=(SELECT [MODULE] FROM APPMGR WHERE [COUNTER]=@PARAM0) " &
             "AND ([FUNCTION]='0' OR [FUNCTION]='1') ORDER BY [FUNCTION] DESC", itemCounter)
         Return If(moduleCounter Is Nothing, "N", CheckUserRights(GetInt(moduleCounter)))

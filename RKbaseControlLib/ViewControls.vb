@@ -22,6 +22,14 @@ Public Class RKbaseGrid
         Dim hit As HitTestInfo = HitTest(e.X, e.Y)
         If hit.Type = DataGridViewHitTestType.RowHeader AndAlso hit.RowIndex >= 0 Then BindingData.Position = hit.RowIndex
     End Sub
+
+    ''' <summary>Tells the user which value its column refuses; the cell stays in edit to be corrected
+    ''' (Mono's grid shows nothing of its own).</summary>
+    Protected Overrides Sub OnDataError(ByVal displayErrorDialogIfNoHandler As Boolean, ByVal e As DataGridViewDataErrorEventArgs)
+        MyBase.OnDataError(False, e)
+        e.Cancel = True
+        MessageBox.Show(Columns(e.ColumnIndex).HeaderText & ": " & e.Exception.Message, "RedKey", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+    End Sub
 End Class
 
 ''' <summary>The panel that holds a view's controls; EditMode is on while a record is changed or added.</summary>
@@ -55,6 +63,8 @@ Public Class RKbasePageMgt
     Public Event AfterDelete2 As EventHandler
     Friend WithEvents Grid As RKbaseGrid
     Friend Holder As RKbaseDynHolder
+    ''' <summary>False: only a new row may be edited (the view's DataControlMode lacks Update).</summary>
+    Public AllowUpdate As Boolean = True
     Private mAdapter As SqlDataAdapter
     Private mBuilder As SqlCommandBuilder
     Private mTableName As String
@@ -89,6 +99,8 @@ Public Class RKbasePageMgt
     End Sub
 
     Public Sub Refill()
+        ' The rows are read again: an open edit (a refused value too) is dropped with them.
+        Grid.CancelEdit()
         Grid.BindingData.CancelEdit()
         DS.Tables(mTableName).Clear()
         mAdapter.Fill(DS, mTableName)
@@ -96,6 +108,8 @@ Public Class RKbasePageMgt
     End Sub
 
     Public Sub NewRecord()
+        ' A value that its column refuses stays in its cell, and no row is added beside it.
+        If Not Grid.EndEdit() Then Exit Sub
         Grid.BindingData.AddNew()
         ' Mono's BindingSource stays on the old row; the new one is the last.
         Grid.BindingData.Position = Grid.BindingData.Count - 1
@@ -106,7 +120,7 @@ Public Class RKbasePageMgt
         Dim e As New CancelEventArgs
         RaiseEvent BeforeSave(Me, e)
         If e.Cancel Then Exit Sub
-        Grid.EndEdit()
+        If Not Grid.EndEdit() Then Throw New InvalidOperationException("Nothing is saved: correct the value that its column refuses first.")
         Grid.BindingData.EndEdit()
         Dim identity As DataColumn = DS.Tables(mTableName).Columns.Cast(Of DataColumn)().FirstOrDefault(Function(c) c.AutoIncrement)
         If identity IsNot Nothing AndAlso mAdapter.InsertCommand Is Nothing Then
@@ -124,6 +138,8 @@ Public Class RKbasePageMgt
 
     Public Sub Delete()
         If Grid.BindingData.Current Is Nothing Then Exit Sub
+        ' The row goes with what its cell holds; an edit left open would point the grid at no row.
+        Grid.CancelEdit()
         Grid.BindingData.RemoveCurrent()
         mAdapter.Update(DS, mTableName)
         SetMode(RKbaseDataSetModes.Browse)
@@ -136,6 +152,11 @@ Public Class RKbasePageMgt
     End Sub
 
     Private Sub Grid_CellBeginEdit(ByVal sender As Object, ByVal e As DataGridViewCellCancelEventArgs) Handles Grid.CellBeginEdit
+        Dim row As DataRowView = TryCast(Grid.Rows(e.RowIndex).DataBoundItem, DataRowView)
+        If Not AllowUpdate AndAlso row IsNot Nothing AndAlso Not row.IsNew AndAlso row.Row.RowState <> DataRowState.Added Then
+            e.Cancel = True
+            Exit Sub
+        End If
         If DS.DataSetMode = RKbaseDataSetModes.Browse Then SetMode(RKbaseDataSetModes.Edit)
     End Sub
 

@@ -3,7 +3,8 @@ Imports RKbaseCommon.CommonRes
 ''' <summary>
 ''' The base form of every view assembly (&lt;Dir&gt;.frm&lt;Dir&gt; inherits it): the rows of its view
 ''' in a grid, from QUERY_DEF where that is a SELECT, else from the table named by the part of
-''' VIEWNAME after the dot; the toolbar writes new, changed and deleted rows back unless VIEWONLY.
+''' VIEWNAME after the dot; the toolbar writes new, changed and deleted rows back as far as the
+''' item's DataControlMode allows, and not at all with VIEWONLY.
 ''' </summary>
 Public Class frmView
     Inherits Form
@@ -44,6 +45,16 @@ Public Class frmView
         RKbasePageMgt1.Open(If(Connection, DataConnection), sql, tableName)
         RKbaseGrid1.BindingData.DataSource = RKbasePageMgt1.DS.Tables(tableName)
         RKbaseGrid1.DataSource = RKbaseGrid1.BindingData
+        If mProperties("DataControlMode") IsNot Nothing Then
+            ' The module rights letter that the launcher hands the view: existing rows change only with
+            ' Update, New (and its row) only with Add, Delete only with Delete; Read allows none.
+            Dim rights As Integer = RightsValue(GetStr(mProperties("DataControlMode")))
+            RKbasePageMgt1.AllowUpdate = (rights And 4) <> 0
+            RKbasePageMgt1.Items("btnNew").Enabled = (rights And 16) <> 0
+            RKbasePageMgt1.Items("btnDelete").Enabled = (rights And 8) <> 0
+            RKbasePageMgt1.Items("btnSave").Enabled = (rights And 20) <> 0
+            RKbaseGrid1.ReadOnly = (rights And 20) = 0
+        End If
         If mProperties("VIEWONLY") IsNot Nothing AndAlso CBool(mProperties("VIEWONLY")) Then
             RKbaseGrid1.ReadOnly = True
             For Each name As String In {"btnNew", "btnSave", "btnDelete"}

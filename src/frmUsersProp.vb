@@ -736,6 +736,12 @@ Partial Public Class frmUsersProp
         comm.Connection = mConn
         comm.Transaction = mTrans
         For Each tn In mcollNodes.Dictionary.Values
+            If bUpdate And (GetNodeLevel(tn.FullPath) = 2 Or GetNodeLevel(tn.FullPath) = 4) Then
+                ' A module or menu that has no link row yet gets one, which the UPDATE below sets.
+                strSQL = "tbl" & If(mUsersLVSel, "Users2", "Groups2") & If(GetNodeLevel(tn.FullPath) = 2, "Modules", "Menus")
+                MSSqlHelper.UserDbGlobalMSSqlHelper.ExecuteNonQuery("INSERT INTO " & strSQL & " SELECT @PARAM0, @PARAM1, 'N' WHERE NOT EXISTS (SELECT * FROM " & strSQL &
+                    " WHERE " & If(mUsersLVSel, "[UserUCode]", "[GroupUCode]") & "=@PARAM0 AND [COUNTER]=@PARAM1)", If(mUsersLVSel, miUserUCode, miGroupUCode), CType(tn.Tag, NodeData).iCounter)
+            End If
             Select Case GetNodeLevel(tn.FullPath)
                 Case 2
                     ' Reverse of the letters in LoadScheme; the eight letters cover every mix of
@@ -762,8 +768,6 @@ Partial Public Class frmUsersProp
                             strOptions = "N"
                     End Select
                     If mUsersLVSel Then
-                        ' For an existing user or group only UPDATEs are issued, so a module or
-                        ' menu that has no link row yet gets none.
                         If bUpdate Then
                             strSQL = "UPDATE tblUsers2Modules  SET [Rights]='" & strOptions & _
                                         "' WHERE [UserUCode] =" & miUserUCode & _

@@ -398,25 +398,40 @@ Public Class AdminTests
     End Sub
 
     <Fact>
-    Public Sub System_AfterRecheck_AddsTypedModule_TreeShowsItAfterNewSignIn_SystemNewSameRows()
+    Public Sub System_AfterRecheck_AddsTypedModuleAndItem_AdminGroupGetsThem_TreeShowsThemAfterNewSignIn_SystemNewSameRows()
         AddModule("PT", "Projects")
         Dim main As frmMain = StartSignedIn()
         Click(main, main.mnuAdminSystem)
         EnterPassword("admin")
         Dim sys As frmSystem = Loaded(Of frmSystem)(Function(f) f.tblData.Rows.Count > 0)
         ' Under Mono the grid's own new-row line put typed text into another row or failed in BeginEdit.
-        TypeNewRow(sys, "MENU", "Finance" & vbTab & vbTab & "0" & vbTab & "FI" & vbTab & vbTab & "2")
+        TypeNewRow(sys, "MENU", "Finance" & vbTab & vbTab & "0" & vbTab & "FI" & vbTab & vbTab & "2" & vbTab)
+        TypeNewRow(sys, "MENU", "Ledger" & vbTab & vbTab & "E" & vbTab & "FI")
         Click(sys.btnOK)
         WaitUntil(Function() sys.IsDisposed, "the editor to close")
-        ' The rights dialog of an existing group updates only the rows it has: the Admin group's is made here.
-        Exec(UsersDb, "INSERT INTO tblGroups2Modules SELECT 1, [COUNTER], 'F' FROM APPMGR WHERE MENU = 'Finance'")
+        ' Admin > User manager gives them to the Admin group, which has no link rows for them yet.
+        Dim users As frmUsers = OpenUserManager(main)
+        SelectItem(users.lvGroups, "Admin")
+        Raise(users.lvGroups, "OnItemActivate", EventArgs.Empty)
+        Dim prop As frmUsersProp = WaitProp()
+        OnUi(prop, Sub()
+                       prop.tbcProperties.SelectedTab = prop.tabConf
+                       prop.tvModules.SelectedNode = prop.tvModules.Nodes(0).Nodes(0)
+                   End Sub)
+        Raise(prop.chkRead, "OnClick", EventArgs.Empty)
+        OnUi(prop, Sub() prop.tvModules.SelectedNode = prop.tvModules.Nodes(0).Nodes(0).Nodes(0).Nodes(0))
+        Click(prop.btnOK)
+        WaitUntil(Function() Not prop.Visible, "the rights to be saved")
+        Post(users, Sub() users.Close())
         Click(main, main.mnuFileLogDiffUser)
         LogIn("Admin", "admin")
         WaitUntil(Function() OnUi(main, Function() String.Join("|", main.tvModules.Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text))) = "Projects|Finance", "the new module")
+        OnUi(main, Sub() main.tvModules.SelectedNode = main.tvModules.Nodes(1))
+        WaitUntil(Function() OnUi(main, Function() main.mnuSubMenu.Visible AndAlso main.mnuSubMenu.DropDownItems(0).Text = "Ledger"), "its view item")
 
         Click(main, main.mnuAdminSystemNew)
         Dim sys2 As frmSystem2 = Loaded(Of frmSystem2)(Function(f) f.tblData.Rows.Count > 0)
-        Assert.Equal("Projects|Finance", OnUi(sys2, Function() String.Join("|", sys2.tblData.Rows.Cast(Of DataRow)().Select(Function(r) r("MENU")))))
+        Assert.Equal("Projects|Finance|Ledger", OnUi(sys2, Function() String.Join("|", sys2.tblData.Rows.Cast(Of DataRow)().Select(Function(r) r("MENU")))))
         Post(sys2, Sub() sys2.Close())
         WaitUntil(Function() Not sys2.Visible, "the editor to close")
     End Sub

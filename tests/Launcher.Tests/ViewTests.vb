@@ -33,6 +33,30 @@ Public Class ViewTests
         Click(view, OnUi(view, Function() view.RKbasePageMgt1.Items(button)))
     End Sub
 
+    ''' <summary>Through X as a user does: clicks the cell of the row and column and types.</summary>
+    Private Shared Sub TypeCell(ByVal view As frmView, ByVal row As Integer, ByVal column As String, ByVal text As String)
+        Dim grid As RKbaseGrid = view.RKbaseGrid1
+        Dim cell As Rectangle = OnUi(grid, Function() grid.GetCellDisplayRectangle(grid.Columns(column).Index, row, False))
+        XClick(grid, New Point(cell.X + 5, cell.Y + 5))
+        RunTool("xdotool", $"type --delay 20 ""{text}""")
+    End Sub
+
+    ''' <summary>Gives the Admin group the module rights and the menu mark, opens the view item anew and
+    ''' returns the view.</summary>
+    Private Shared Function OpenWithRights(ByRef main As frmMain, ByVal rights As String, ByVal menuAllowed As String) As frmView
+        Exec(UsersDb, "UPDATE tblGroups2Modules SET Rights = @p0; UPDATE tblGroups2Menus SET MenuAllowed = @p1", rights, menuAllowed)
+        For Each open As frmView In OpenForms().OfType(Of frmView)()
+            OnUi(open, Sub() open.Close())
+        Next
+        main = ClickViewItem(main)
+        Return WaitForm(Of frmView)(Function(f) Not f.IsDisposed)
+    End Function
+
+    ''' <summary>The buttons that the view's toolbar allows, and whether its grid is read-only.</summary>
+    Private Shared Function Allowed(ByVal view As frmView) As String
+        Return OnUi(view, Function() String.Join(",", {"btnNew", "btnSave", "btnDelete"}.Where(Function(b) view.RKbasePageMgt1.Items(b).Enabled)) & If(view.RKbaseGrid1.ReadOnly, "|ReadOnly", ""))
+    End Function
+
     <Fact>
     Public Sub ViewItem_OpensFrmOfItsAssembly_Registered_BroughtBack_OpensAnewOnceClosed()
         AddItem("PT", "V", "See projects", New With {.VIEWNAME = "ProjectTracking.Project", .DATA1 = "7"})
@@ -97,6 +121,55 @@ Public Class ViewTests
         OnUi(view, Sub() view.RKbaseGrid1.CurrentRow.Cells("Name").Value = "Alpha 2")
         Press(view, "btnSave")
         WaitUntil(Function() DbNames() = "Alpha 2,Beta", "the changed row")
+    End Sub
+
+    ''' <summary>Issue 18: the module rights letter that frmMain hands a view decides what it changes.</summary>
+    <Fact>
+    Public Sub ModuleRights_DecideWhatTheViewChanges_AMenuMarkedReadOnlyOpensReadOnly()
+        AddItem("PT", "E", "Projects", New With {.VIEWNAME = "ProjectTracking.Project"})
+        Dim main As frmMain = Nothing
+        Assert.Equal("|ReadOnly", Allowed(OpenWithRights(main, "R", "Y")))
+        Assert.Equal("|ReadOnly", Allowed(OpenWithRights(main, "F", "R")))
+
+        ' Update alone: an existing row is typed over and saved; nothing is added or deleted.
+        Dim view As frmView = OpenWithRights(main, "U", "Y")
+        Assert.Equal("btnSave", Allowed(view))
+        TypeCell(view, 0, "Name", "Alpha 2")
+        Press(view, "btnSave")
+        WaitUntil(Function() DbNames() = "Alpha 2,Beta", "the changed row")
+
+        ' Add alone: an existing row takes no typing, a new one is typed and saved.
+        view = OpenWithRights(main, "A", "Y")
+        Assert.Equal("btnNew,btnSave", Allowed(view))
+        TypeCell(view, 0, "Name", "x")
+        Threading.Thread.Sleep(500)
+        Assert.False(OnUi(view, Function() view.RKbaseGrid1.IsCurrentCellInEditMode))
+        Press(view, "btnNew")
+        WaitUntil(Function() OnUi(view, Function() view.RKbaseGrid1.CurrentRow.Index) = 2, "the new row")
+        TypeCell(view, 2, "Name", "Gamma")
+        Press(view, "btnSave")
+        WaitUntil(Function() DbNames() = "Alpha 2,Beta,Gamma", "the new row saved")
+    End Sub
+
+    ''' <summary>Issue 17: Mono's grid showed nothing for a value that its column refuses, and Save went
+    ''' on, wrote a row without it and left the grid pointing at no row.</summary>
+    <Fact>
+    Public Sub RefusedValue_IsNamed_SaveWritesNothing_TheCorrectedRowIsSaved()
+        AddItem("PT", "E", "Task notes", New With {.VIEWNAME = "ProjectTracking.TaskNote"})
+        ClickViewItem(Nothing)
+        Dim view As frmView = WaitForm(Of frmView)()
+        Press(view, "btnNew")
+        WaitUntil(Function() OnUi(view, Function() view.RKbaseGrid1.Rows.Count) > 0, "the new row")
+        TypeCell(view, 0, "TaskID", "abc" & vbTab)
+        Assert.StartsWith("TaskID: abc", AnswerMessage())
+        Press(view, "btnSave")
+        Assert.StartsWith("TaskID: abc", AnswerMessage())
+        Assert.StartsWith("Nothing is saved", AnswerMessage())
+        Assert.Equal(0, Scalar(DataDb, "SELECT COUNT(*) FROM TaskNote"))
+
+        TypeCell(view, 0, "TaskID", "2" & vbTab)
+        Press(view, "btnSave")
+        WaitUntil(Function() CInt(Scalar(DataDb, "SELECT COUNT(*) FROM TaskNote WHERE TaskID = 2")) = 1, "the corrected row")
     End Sub
 
     <Fact>
