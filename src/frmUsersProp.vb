@@ -736,13 +736,14 @@ Partial Public Class frmUsersProp
         comm.Connection = mConn
         comm.Transaction = mTrans
         For Each tn In mcollNodes.Dictionary.Values
-            If bUpdate And (GetNodeLevel(tn.FullPath) = 2 Or GetNodeLevel(tn.FullPath) = 4) Then
+            Dim iLevel As Integer = GetNodeLevel(tn.FullPath)
+            If bUpdate And (iLevel = 2 Or iLevel = 4) Then
                 ' A module or menu that has no link row yet gets one, which the UPDATE below sets.
-                strSQL = "tbl" & If(mUsersLVSel, "Users2", "Groups2") & If(GetNodeLevel(tn.FullPath) = 2, "Modules", "Menus")
+                strSQL = "tbl" & If(mUsersLVSel, "Users2", "Groups2") & If(iLevel = 2, "Modules", "Menus")
                 MSSqlHelper.UserDbGlobalMSSqlHelper.ExecuteNonQuery("INSERT INTO " & strSQL & " SELECT @PARAM0, @PARAM1, 'N' WHERE NOT EXISTS (SELECT * FROM " & strSQL &
                     " WHERE " & If(mUsersLVSel, "[UserUCode]", "[GroupUCode]") & "=@PARAM0 AND [COUNTER]=@PARAM1)", If(mUsersLVSel, miUserUCode, miGroupUCode), CType(tn.Tag, NodeData).iCounter)
             End If
-            Select Case GetNodeLevel(tn.FullPath)
+            Select Case iLevel
                 Case 2
                     ' Reverse of the letters in LoadScheme; the eight letters cover every mix of
                     ' Update, Delete and Add. Both 0 and 1 save as "N" and reload as 1, so chkNo
