@@ -62,10 +62,11 @@ Class LauncherStartup
             End If
             MainForm.Conn = conn
             MainForm.ConnUsers = connusers
-            If Not arguments Is Nothing AndAlso arguments.Length > 0 Then
+            If Not arguments Is Nothing AndAlso arguments.Length > 2 Then
                 frm.Owner = MainForm
                 Dim teamviewerid = String.Empty
                 ' The arguments are user name, password and action. A fourth argument is optional.
+                ' With fewer than three the start is the usual one.
                 If arguments.Length > 3 Then
                     teamviewerid = arguments(3)
                 End If

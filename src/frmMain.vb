@@ -290,13 +290,17 @@ Public Class frmMain
     Private Sub mnuFileLogDiffUser_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFileLogDiffUser.Click
         Dim fLogin As New frmLogin
         Dim res As DialogResult
+        Dim oldUser As RKbaseUser = CommonRes.CurrentUser
         res = fLogin.ShowDialog(Me)
         If res = DialogResult.OK Then
+            ' The sign-in made the new user current: the old one stays until his forms are closed
+            ' and his logout is written.
+            Dim newUser As RKbaseUser = CommonRes.CurrentUser
+            CommonRes.CurrentUser = oldUser
             Dim id As Integer
             If Not Integer.TryParse(CommonRes.CurrentUser.EmployeeID, id) Then
                 MsgBox("User account is invalid.", MsgBoxStyle.OkOnly, "RedKey")
             End If
-            RKbaseCommon.CommonRes.LogAccess("LogOut", Nothing, id)
             ' Count > 1 because the launcher is itself in OpenForms.
             If RKbaseCommon.CommonRes.ActiveForms.Forms.Count > 0 OrElse Application.OpenForms.Count > 1 Then
                 If MsgBox(RKbaseCommon.CommonRes.CommonResManager.GetString("strAMClosing"), _
@@ -306,6 +310,8 @@ Public Class frmMain
                     CloseOpenForms()
                 End If
             End If
+            RKbaseCommon.CommonRes.LogAccess("LogOut", Nothing, id)
+            CommonRes.CurrentUser = newUser
 
             GetModules()
             SetMenuAfterLogin()
@@ -421,6 +427,7 @@ Public Class frmMain
                 ' which converts to False and leaves the node collapsed.
                 If regKey.GetValue(module1.Index) Then module1.Expand()
             Next
+            regKey.Close()
         End If
         ' Selecting the first node raises AfterSelect, which builds the menus for that module.
         If tvModules.Nodes.Count > 0 Then tvModules.SelectedNode = tvModules.Nodes(0)
@@ -496,128 +503,132 @@ Public Class frmMain
         Dim bSeparatorInReportsX As Boolean
         UsersCmd.Connection = ConnUsers
         UsersCmd.Connection.Open()
-        MainMenu.ImageList = ImageList2
-        mnuSubMenu.DropDownItems.Clear()
-        mnuReport.DropDownItems.Clear()
-        mnuProgram.DropDownItems.Clear()
-        mnuPosting.DropDownItems.Clear()
-        mnuTools.DropDownItems.Clear()
-        mReportData.Clear()
-        mPostingData.Clear()
-        mProgramData.Clear()
-        mToolsData.Clear()
-        ' The order of Key matters. "E" runs before "V" and "R" before "M", so the first pass sets
-        ' the menu's visibility and the second pass adds a separator before its own items.
-        For I As Integer = 0 To 6
-            Dim bAnyValues As Boolean = False
-            SQL = "SELECT [COUNTER],[Menu],[REPORT1],MENU_TYPE,MISC1 FROM APPMGR WHERE " & _
-            "([COUNTER]  IN (SELECT [COUNTER] FROM tblUsers2Menus WHERE [MenuAllowed] <>'N' AND [UserUCode] = @userUCode) " & _
-            "OR [COUNTER]  IN (SELECT [COUNTER] FROM tblGroups2Menus WHERE [MenuAllowed] <>'N' AND [GroupUCode] = @groupUCode)) " & _
-            " AND [FUNCTION] =@function AND [MODULE] =@module " & _
-            "ORDER BY  [FUNCTION] , " & Me.MenuOrderBy
-            UsersCmd.CommandText = SQL
-            UsersCmd.Parameters.Clear()
-            UsersCmd.Parameters.AddWithValue("@userUCode", CommonRes.CurrentUser.UserUCode)
-            UsersCmd.Parameters.AddWithValue("@groupUCode", CommonRes.CurrentUser.UserGroupUCode)
-            UsersCmd.Parameters.AddWithValue("@function", Key(I))
-            UsersCmd.Parameters.AddWithValue("@module", ModData.Module)
-            UsersDR = UsersCmd.ExecuteReader
-            Dim tMenu As ToolStripMenuItem
-            Dim mData As ArrayList
-            Dim rightClickHandler As EventHandler
-            Select Case Key(I)
-                Case "E", "V"
-                    tMenu = Me.mnuSubMenu
-                    rightClickHandler = AddressOf SubMenuItem_Click
-                Case "R", "M"
-                    tMenu = Me.mnuReport
-                    mData = mReportData
-                    rightClickHandler = AddressOf ReportItem_Click
-                Case "P"
-                    tMenu = Me.mnuPosting
-                    mData = Me.mPostingData
-                    rightClickHandler = AddressOf PostingItem_Click
-                Case "C"
-                    tMenu = Me.mnuProgram
-                    mData = Me.mProgramData
-                    rightClickHandler = AddressOf ProgramItem_Click
-                Case "T"
-                    tMenu = Me.mnuTools
-                    mData = Me.mToolsData
-                    rightClickHandler = AddressOf ToolsItem_Click
-            End Select
+        Try
+            MainMenu.ImageList = ImageList2
+            mnuSubMenu.DropDownItems.Clear()
+            mnuReport.DropDownItems.Clear()
+            mnuProgram.DropDownItems.Clear()
+            mnuPosting.DropDownItems.Clear()
+            mnuTools.DropDownItems.Clear()
+            mReportData.Clear()
+            mPostingData.Clear()
+            mProgramData.Clear()
+            mToolsData.Clear()
+            ' The order of Key matters. "E" runs before "V" and "R" before "M", so the first pass sets
+            ' the menu's visibility and the second pass adds a separator before its own items.
+            For I As Integer = 0 To 6
+                Dim bAnyValues As Boolean = False
+                SQL = "SELECT [COUNTER],[Menu],[REPORT1],MENU_TYPE,MISC1 FROM APPMGR WHERE " & _
+                "([COUNTER]  IN (SELECT [COUNTER] FROM tblUsers2Menus WHERE [MenuAllowed] <>'N' AND [UserUCode] = @userUCode) " & _
+                "OR [COUNTER]  IN (SELECT [COUNTER] FROM tblGroups2Menus WHERE [MenuAllowed] <>'N' AND [GroupUCode] = @groupUCode)) " & _
+                " AND [FUNCTION] =@function AND [MODULE] =@module " & _
+                "ORDER BY  [FUNCTION] , " & Me.MenuOrderBy
+                UsersCmd.CommandText = SQL
+                UsersCmd.Parameters.Clear()
+                UsersCmd.Parameters.AddWithValue("@userUCode", CommonRes.CurrentUser.UserUCode)
+                UsersCmd.Parameters.AddWithValue("@groupUCode", CommonRes.CurrentUser.UserGroupUCode)
+                UsersCmd.Parameters.AddWithValue("@function", Key(I))
+                UsersCmd.Parameters.AddWithValue("@module", ModData.Module)
+                UsersDR = UsersCmd.ExecuteReader
+                Dim tMenu As ToolStripMenuItem
+                Dim mData As ArrayList
+                Dim rightClickHandler As EventHandler
+                Select Case Key(I)
+                    Case "E", "V"
+                        tMenu = Me.mnuSubMenu
+                        rightClickHandler = AddressOf SubMenuItem_Click
+                    Case "R", "M"
+                        tMenu = Me.mnuReport
+                        mData = mReportData
+                        rightClickHandler = AddressOf ReportItem_Click
+                    Case "P"
+                        tMenu = Me.mnuPosting
+                        mData = Me.mPostingData
+                        rightClickHandler = AddressOf PostingItem_Click
+                    Case "C"
+                        tMenu = Me.mnuProgram
+                        mData = Me.mProgramData
+                        rightClickHandler = AddressOf ProgramItem_Click
+                    Case "T"
+                        tMenu = Me.mnuTools
+                        mData = Me.mToolsData
+                        rightClickHandler = AddressOf ToolsItem_Click
+                End Select
 
-            bAnyValues = False
-            Dim dic As New Dictionary(Of String, ToolStripMenuItem)()
-            While UsersDR.Read
-                Dim subItemsCount As Integer = 0
-                ' For report keys, users outside the "Admin" group skip items whose text starts
-                ' with "@". Skipped rows do not count toward bAnyValues, so a menu holding only
-                ' such items stays hidden for them.
-                If InList(Key(I), "R", "M") _
-                    AndAlso CurrentUser.UserGroupName <> "Admin" _
-                    AndAlso Trim(CommonRes.GetStr(UsersDR("Menu"))).StartsWith("@") Then
-                    Continue While
-                End If
-                bAnyValues = True
+                bAnyValues = False
+                Dim dic As New Dictionary(Of String, ToolStripMenuItem)()
+                While UsersDR.Read
+                    Dim subItemsCount As Integer = 0
+                    ' For report keys, users outside the "Admin" group skip items whose text starts
+                    ' with "@". Skipped rows do not count toward bAnyValues, so a menu holding only
+                    ' such items stays hidden for them.
+                    If InList(Key(I), "R", "M") _
+                        AndAlso CurrentUser.UserGroupName <> "Admin" _
+                        AndAlso Trim(CommonRes.GetStr(UsersDR("Menu"))).StartsWith("@") Then
+                        Continue While
+                    End If
+                    bAnyValues = True
 
-                ' A separator is added only when the "E" pass already left mnuSubMenu visible and
-                ' this is the first "V" row. At most one separator is added per menu per rebuild.
-                If Not bSeparatorInViews And mnuSubMenu.Visible And Key(I) = "V" Then
-                    mnuSubMenu.DropDownItems.Add(New ToolStripSeparator())
-                    bSeparatorInViews = True
-                End If
-                If Not bSeparatorInReportsX And mnuReport.Visible And Key(I) = "M" Then
-                    mnuReport.DropDownItems.Add(New ToolStripSeparator())
-                    mData.Add(Nothing)
-                    bSeparatorInReportsX = True
-                End If
+                    ' A separator is added only when the "E" pass already left mnuSubMenu visible and
+                    ' this is the first "V" row. At most one separator is added per menu per rebuild.
+                    If Not bSeparatorInViews And mnuSubMenu.Visible And Key(I) = "V" Then
+                        mnuSubMenu.DropDownItems.Add(New ToolStripSeparator())
+                        bSeparatorInViews = True
+                    End If
+                    If Not bSeparatorInReportsX And mnuReport.Visible And Key(I) = "M" Then
+                        mnuReport.DropDownItems.Add(New ToolStripSeparator())
+                        mData.Add(Nothing)
+                        bSeparatorInReportsX = True
+                    End If
 
-                Dim icon As Image = Nothing
-                If InList(Key(I), "R", "M") AndAlso
-                    Not Trim(CommonRes.GetStr(UsersDR("REPORT1"))).EndsWith(".xml") AndAlso
-                    CommonRes.GetStr(UsersDR("MENU_TYPE")) <> "S" Then
+                    Dim icon As Image = Nothing
+                    If InList(Key(I), "R", "M") AndAlso
+                        Not Trim(CommonRes.GetStr(UsersDR("REPORT1"))).EndsWith(".xml") AndAlso
+                        CommonRes.GetStr(UsersDR("MENU_TYPE")) <> "S" Then
 
-                    icon = ImageList2.Images(1)
-                Else
-                    icon = Nothing
-                End If
-                myMenu = New ToolStripMenuItem(Trim(CommonRes.GetStr(UsersDR("Menu"))) & If(subItemsCount > 0, String.Format(" ({0})", subItemsCount), ""),
-                                               icon,
-                                               rightClickHandler,
-                                               CommonRes.GetStr(UsersDR("COUNTER")))
-                ' A row with MENU_TYPE "S" and a MISC1 value becomes a parent keyed by MISC1. The
-                ' first such row per key wins. The parent row itself is still added to tMenu by
-                ' the Else branch below.
-                If CommonRes.GetStr(UsersDR("MENU_TYPE")) = "S" AndAlso CommonRes.GetStr(UsersDR("MISC1")) <> Nothing Then
-                    If Not dic.ContainsKey(CommonRes.GetStr(UsersDR("MISC1"))) Then dic.Add(CommonRes.GetStr(UsersDR("MISC1")), myMenu)
-                End If
+                        icon = ImageList2.Images(1)
+                    Else
+                        icon = Nothing
+                    End If
+                    myMenu = New ToolStripMenuItem(Trim(CommonRes.GetStr(UsersDR("Menu"))) & If(subItemsCount > 0, String.Format(" ({0})", subItemsCount), ""),
+                                                   icon,
+                                                   rightClickHandler,
+                                                   CommonRes.GetStr(UsersDR("COUNTER")))
+                    ' A row with MENU_TYPE "S" and a MISC1 value becomes a parent keyed by MISC1. The
+                    ' first such row per key wins. The parent row itself is still added to tMenu by
+                    ' the Else branch below.
+                    If CommonRes.GetStr(UsersDR("MENU_TYPE")) = "S" AndAlso CommonRes.GetStr(UsersDR("MISC1")) <> Nothing Then
+                        If Not dic.ContainsKey(CommonRes.GetStr(UsersDR("MISC1"))) Then dic.Add(CommonRes.GetStr(UsersDR("MISC1")), myMenu)
+                    End If
 
-                ' A non-"S" row nests under a parent only if that parent row was read earlier in
-                ' this same result set. dic is recreated for each key, so nesting never spans two
-                ' function keys. A row with no parent yet goes to the top level.
-                If CommonRes.GetStr(UsersDR("MISC1")) <> Nothing AndAlso CommonRes.GetStr(UsersDR("MENU_TYPE")) <> "S" Then
-                    If dic.ContainsKey(CommonRes.GetStr(UsersDR("MISC1"))) Then
-                        dic(CommonRes.GetStr(UsersDR("MISC1"))).DropDownItems.Add(myMenu)
+                    ' A non-"S" row nests under a parent only if that parent row was read earlier in
+                    ' this same result set. dic is recreated for each key, so nesting never spans two
+                    ' function keys. A row with no parent yet goes to the top level.
+                    If CommonRes.GetStr(UsersDR("MISC1")) <> Nothing AndAlso CommonRes.GetStr(UsersDR("MENU_TYPE")) <> "S" Then
+                        If dic.ContainsKey(CommonRes.GetStr(UsersDR("MISC1"))) Then
+                            dic(CommonRes.GetStr(UsersDR("MISC1"))).DropDownItems.Add(myMenu)
+                        Else
+                            tMenu.DropDownItems.Add(myMenu)
+                        End If
                     Else
                         tMenu.DropDownItems.Add(myMenu)
                     End If
-                Else
-                    tMenu.DropDownItems.Add(myMenu)
+                    AddHandler myMenu.MouseHover, AddressOf SubMenuItem_Select
+                End While
+                UsersDR.Close()
+                ' Only the first key of each pair can hide its menu. "V" shares mnuSubMenu with "E",
+                ' and "M" shares mnuReport with "R", so an empty "V" or "M" pass must not hide items
+                ' the earlier pass added. The second key of a pair can only make the menu visible.
+                If Not bAnyValues And (Key(I) = "E" Or Key(I) = "R" Or Key(I) = "P" Or Key(I) = "C" Or Key(I) = "T") Then
+                    tMenu.Visible = False
+                ElseIf bAnyValues Then
+                    tMenu.Visible = True
                 End If
-                AddHandler myMenu.MouseHover, AddressOf SubMenuItem_Select
-            End While
-            UsersDR.Close()
-            ' Only the first key of each pair can hide its menu. "V" shares mnuSubMenu with "E",
-            ' and "M" shares mnuReport with "R", so an empty "V" or "M" pass must not hide items
-            ' the earlier pass added. The second key of a pair can only make the menu visible.
-            If Not bAnyValues And (Key(I) = "E" Or Key(I) = "R" Or Key(I) = "P" Or Key(I) = "C" Or Key(I) = "T") Then
-                tMenu.Visible = False
-            ElseIf bAnyValues Then
-                tMenu.Visible = True
-            End If
-        Next
-        UsersCmd.Connection.Close()
+            Next
+        Finally
+            ' A query that fails leaves the shared connection closed for the next caller.
+            UsersCmd.Connection.Close()
+        End Try
 
     End Sub
 
@@ -757,6 +768,9 @@ Public Class frmMain
                             NewItem = New frmQueryMgr()
                         Case Else
                             If LCase(Trim(CommonRes.GetStr(tempDR("PROJECT")))) = "wizards" Then
+                                ' Tools, view and report items and toolbar buttons pass no menu
+                                ' item: the task list's own state stands in for its check.
+                                If sender Is Nothing Then sender = New ToolStripMenuItem With {.Checked = mnuTaskList.Visible}
                                 If Not CType(sender, ToolStripMenuItem).Checked Then
                                     If mnuTaskList.Visible Then
                                         MsgBox("There is already active Task List!")
@@ -1096,6 +1110,7 @@ Public Class frmMain
         ' Scale relative to 96 DPI. A 144 DPI screen gives 1.5.
         CommonRes.ScaleX = graphForInit.DpiX / 96.0R
         CommonRes.ScaleY = graphForInit.DpiY / 96.0R
+        graphForInit.Dispose()
         MenuOrderBy = SettingStr("Launcher_MenuOrderBy", "[SEQ_NUM]")
         ' The flag comes from the registry through LoadPreferences in the constructor. Any other
         ' process with the same name makes this instance kill itself after the message.
@@ -1276,6 +1291,7 @@ Public Class frmMain
             ' The toolbar is only switched on here, never off.
             Me.tlbShorts.Visible = True
         End If
+        regKey.Close()
     End Sub
 
     Private Sub mnuFileExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuFileExit.Click

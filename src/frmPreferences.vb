@@ -1,6 +1,7 @@
 Option Compare Text
 
 Imports Microsoft.Win32
+Imports System.Security.Cryptography
 Imports RKbaseCommon.CommonRes
 
 Public Class frmPreferences
@@ -50,13 +51,16 @@ Public Class frmPreferences
 
         If chkAuth.Checked Then
             txtAccount.Text = k.GetValue("Account")
-            txtPassword.Text = k.GetValue("Password")
+            ' Stored encrypted for this Windows user (DPAPI); a value from before that is plain text.
+            Dim oPassword As Object = k.GetValue("Password")
+            txtPassword.Text = If(TypeOf oPassword Is Byte(), System.Text.Encoding.UTF8.GetString(ProtectedData.Unprotect(oPassword, Nothing, DataProtectionScope.CurrentUser)), oPassword)
         End If
         oObj = k.GetValue("ActiveFieldColor")
         If Not oObj Is Nothing Then txtActiveColor.BackColor = Color.FromArgb(oObj)
         oObj = k.GetValue("SelectedCellColor")
         If Not oObj Is Nothing Then txtSelCell.BackColor = Color.FromArgb(oObj)
 
+        k.Close()
         LoadToolbar()
 
         btnApp.Enabled = False
@@ -82,12 +86,13 @@ Public Class frmPreferences
         k.SetValue("SSL", chkSSL.Checked)
         k.SetValue("SMTPServer", txtServer.Text)
         k.SetValue("Account", txtAccount.Text)
-        k.SetValue("Password", txtPassword.Text)
+        k.SetValue("Password", ProtectedData.Protect(System.Text.Encoding.UTF8.GetBytes(txtPassword.Text), Nothing, DataProtectionScope.CurrentUser))
         k.SetValue("Port", txtPort.Text)
         k.SetValue("DefaultEmail", txtDefMail.Text)
         k.SetValue("DefaultName", txtDefName.Text)
         k.SetValue("BrowsersMaximized", chkBrowsersMaximized.Checked)
         k.SetValue("LocalFontSizeIncrease", numFontIncrease.Value)
+        k.Close()
 
         If chkShowToolbar.Checked And mSTChangesOccur Then
             SaveToolbar()
@@ -120,7 +125,8 @@ Public Class frmPreferences
             tvModules.Enabled = True
             txtPicture.Enabled = True
 
-            InitModulesTree(CurrentUser.UserName)
+            ' Built once: checked again, the box keeps the tree with its marks.
+            If tvModules.Nodes.Count = 0 Then InitModulesTree(CurrentUser.UserName)
         Else
             btnPict.Enabled = False
             tvModules.Enabled = False
@@ -473,7 +479,8 @@ Public Class frmPreferences
             sqlComm.Transaction.Commit()
 
         Catch ex
-            sqlComm.Transaction.Rollback()
+            ' No transaction when the connection did not open.
+            If sqlComm.Transaction IsNot Nothing Then sqlComm.Transaction.Rollback()
             MsgBox(ex.Message, , "SaveToolbar")
         Finally
             mConn.Close()

@@ -95,7 +95,8 @@ Public Class frmUsers
         Try
 
             ' mConn must be closed on entry, because Open throws on an open connection. Finally
-            ' closes it again for the next caller.
+            ' closes it again for the next caller. No transaction is left from an earlier delete.
+            mTrans = Nothing
             L_SQLConn.Open()
 
             ' The three deletes share one transaction, so either all of them apply or, on a
@@ -128,10 +129,12 @@ Public Class frmUsers
             L_SQLCmd.ExecuteNonQuery()
 
             mTrans.Commit()
+            Return True
 
         Catch SQLEx As SqlException
 
-            mTrans.Rollback()
+            ' No transaction when the connection did not open.
+            If mTrans IsNot Nothing Then mTrans.Rollback()
 
             MsgBox(SQLEx.Message, , "UserManager")
         Finally
@@ -150,6 +153,7 @@ Public Class frmUsers
 
         Try
 
+            mTrans = Nothing
             L_SQLConn.Open()
 
             ' Same pattern as DeleteUser: it needs a closed connection, and the three deletes run
@@ -182,10 +186,12 @@ Public Class frmUsers
             L_SQLCmd.ExecuteNonQuery()
 
             mTrans.Commit()
+            Return True
 
         Catch SQLEx As SqlException
 
-            mTrans.Rollback()
+            ' No transaction when the connection did not open.
+            If mTrans IsNot Nothing Then mTrans.Rollback()
 
             MsgBox(SQLEx.Message, , "UserManager")
         Finally
@@ -343,16 +349,14 @@ Public Class frmUsers
         If Res = vbYes Then
 
             If mUsersLVSel Then
-                DeleteUser(CInt(lvUsers.SelectedItems(0).Tag))
-                lvUsers.Items.Remove(lvUsers.SelectedItems(0))
+                If DeleteUser(CInt(lvUsers.SelectedItems(0).Tag)) Then lvUsers.Items.Remove(lvUsers.SelectedItems(0))
             Else
-                DeleteGroup(CInt(lvGroups.SelectedItems(0).Tag))
-                lvGroups.Items.Remove(lvGroups.SelectedItems(0))
+                If DeleteGroup(CInt(lvGroups.SelectedItems(0).Tag)) Then lvGroups.Items.Remove(lvGroups.SelectedItems(0))
             End If
 
             ' The deleted item was the selection, so Delete and Properties are disabled until a
-            ' new item is selected.
-            SetMenus(False)
+            ' new item is selected; an item that is not deleted stays selected, with both.
+            SetMenus(If(mUsersLVSel, lvUsers, lvGroups).SelectedItems.Count > 0)
 
         End If
 

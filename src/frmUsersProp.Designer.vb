@@ -142,7 +142,7 @@ Partial Class frmUsersProp
         'btnOK
         '
         resources.ApplyResources(Me.btnOK, "btnOK")
-        Me.btnOK.DialogResult = System.Windows.Forms.DialogResult.OK
+        Me.btnOK.DialogResult = System.Windows.Forms.DialogResult.None
         Me.btnOK.Name = "btnOK"
         '
         'btnCancel

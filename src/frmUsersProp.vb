@@ -421,16 +421,24 @@ Partial Public Class frmUsersProp
             ElseIf tn.Bounds.Left - e.X < 20 Then
                 If tn.Bounds.Left - e.X < 0 Then mCheckArea = False
                 ' An unselected node toggles from AfterSelect. An already selected one raises no
-                ' AfterSelect, so it toggles here.
+                ' AfterSelect, so it toggles here, and the next selection (by the arrow keys) shows
+                ' its options again.
                 If Not tn.IsSelected Then
                     mPlusSelectFlag = False
                 Else
                     ToggleCheck(tn)
                     Debug.WriteLine(tn.Text & " " & mCheckArea)
                     mSelectFlag = True
+                    mPlusSelectFlag = False
                     Return
                 End If
             End If
+        ElseIf e.Button = MouseButtons.Right Then
+            ' A right click selects the menu under the cursor, so Read only acts on that menu; the
+            ' selection only shows its options.
+            mCheckArea = False
+            mPlusSelectFlag = False
+            tvModules.SelectedNode = tvModules.GetNodeAt(e.X, e.Y)
         End If
 
     End Sub
@@ -630,11 +638,12 @@ Partial Public Class frmUsersProp
         Next
     End Sub
 
-    Private Sub SaveData()
+    Private Function SaveData() As Boolean
         Dim strSQL As String
         Dim blGroupChanged As Boolean
         Dim blStatusChanged As Boolean
         Try
+            mTrans = Nothing
             mConn.Open()
 
             mTrans = MSSqlHelper.UserDbGlobalMSSqlHelper.BeginTransaction
@@ -715,15 +724,19 @@ Partial Public Class frmUsersProp
             ' inserting them again.
             mIsNew = False
             mChangesOccur = True
+            Return True
         Catch ex As SqlException
             ' Only SqlException rolls back here. Other exceptions leave this method, and Finally
-            ' still closes the connection.
-            mTrans.Rollback()
+            ' still closes the connection. No transaction when the connection did not open.
+            If mTrans IsNot Nothing Then mTrans.Rollback()
+            ' The row that Update accepted is not saved: the next save sends it again.
+            Dim drSent As DataRow = If(mUsersLVSel, mtblUsers, mtblGroups).Rows(0)
+            If drSent.RowState = DataRowState.Unchanged Then If mIsNew Then drSent.SetAdded() Else drSent.SetModified()
             MsgBox(ex.Message, , "User Properties")
         Finally
             mConn.Close()
         End Try
-    End Sub
+    End Function
 
     Private Function SaveScheme(ByVal bUpdate As Boolean) As Boolean
         Dim tn As TreeNode
@@ -861,9 +874,10 @@ Partial Public Class frmUsersProp
         If CType(drdSchemes.SelectedItem, ListItem).ItemText <> "Admin" Then
             LoadScheme(CType(drdSchemes.SelectedItem, ListItem).ItemVal, True)
         Else
-            ' Option Compare Text makes the "Admin" comparisons case-insensitive. For a group
-            ' named Admin, mIsNew is set, so the next save inserts link rows and logs AddGroup.
-            If txtGroup.Text = "Admin" Then mIsNew = True
+            ' Option Compare Text makes the "Admin" comparisons case-insensitive. For a new group
+            ' named Admin, mIsNew is set, so the next save inserts link rows and logs AddGroup; an
+            ' existing one keeps its rows, which the save updates.
+            If txtGroup.Text = "Admin" AndAlso mtblGroups.Rows(0).RowState = DataRowState.Added Then mIsNew = True
             LoadScheme(CType(drdSchemes.SelectedItem, ListItem).ItemVal, True, True)
         End If
         btnApply.Enabled = True
@@ -875,9 +889,8 @@ Partial Public Class frmUsersProp
     End Sub
 
     Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOK.Click
-        ' btnOK has DialogResult OK, so the dialog closes after this save even when the save
-        ' reported an error.
-        SaveData()
+        ' The dialog closes after this save unless the save reported an error.
+        If SaveData() Then DialogResult = DialogResult.OK
     End Sub
 
     Private Sub mtblUsers_ColumnChanged(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs) Handles mtblUsers.ColumnChanged, mtblGroups.ColumnChanged
@@ -906,6 +919,7 @@ Partial Public Class frmUsersProp
             mChangesOccur = True
             btnApply.Enabled = True
         End If
+        x.Dispose()
     End Sub
 
     Private Sub chkAdd_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles chkAdd.Click, chkDel.Click, chkNo.Click, chkRead.Click, chkUpd.Click

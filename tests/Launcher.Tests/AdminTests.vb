@@ -51,6 +51,14 @@ Public Class AdminTests
         Post(ctl, Sub() ctl.GetType().GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(ctl, {e}))
     End Sub
 
+    ''' <summary>Makes opening the user database connection fail, with a sign-in that the server
+    ''' refuses; False makes it work again.</summary>
+    Private Shared Sub OpenFails(ByVal main As frmMain, ByVal fails As Boolean)
+        Dim cs As New SqlClient.SqlConnectionStringBuilder(ConnectionString(UsersDb)) With {.MultipleActiveResultSets = True}
+        If fails Then cs.UserID = "nobody"
+        OnUi(main, Sub() main.ConnUsers.ConnectionString = cs.ToString())
+    End Sub
+
     Private Shared Function UsersLog() As String
         Return String.Join("|", Rows(UsersDb, "SELECT UserName, GroupName, Action, Details FROM tblUsersLog ORDER BY LogID").Rows.Cast(Of DataRow)().
                            Select(Function(r) String.Join(",", r.ItemArray.Select(Function(v) If(IsDBNull(v), "-", CStr(v))))))
@@ -101,6 +109,8 @@ Public Class AdminTests
     Public Sub NewUser_DefaultsAndClickedMenu_SavedWithOneLogEntry_ListShowsIt()
         AddModule("PT", "Projects")
         Dim tasks As Integer = AddItem("PT", "V", "Tasks")
+        ' A row left under the key that the new user gets: the first save fails after its user row.
+        Exec(UsersDb, "INSERT INTO tblUsers2Menus VALUES (2, @p0, 'N')", tasks)
         Dim main As frmMain = StartSignedIn()
         Dim users As frmUsers = OpenUserManager(main)
         Post(users, Sub() users.mnuNewUser.PerformClick())
@@ -115,6 +125,9 @@ Public Class AdminTests
                        ' A click on the menu's picture selects it: allowed.
                        prop.tvModules.SelectedNode = prop.tvModules.Nodes(0).Nodes(0).Nodes(0).Nodes(0)
                    End Sub)
+        Click(prop.btnApply)
+        AnswerMessage()
+        Exec(UsersDb, "DELETE FROM tblUsers2Menus")
         Click(prop.btnOK)
         WaitUntil(Function() Names(users.lvUsers) = "Admin|Clerk", "the new user in the list")
 
@@ -130,6 +143,7 @@ Public Class AdminTests
         Dim projects As Integer = AddModule("PT", "Projects")
         Dim tasks As Integer = AddItem("PT", "V", "Tasks")
         Dim hours As Integer = AddItem("PT", "V", "Hours")
+        AddModule("HR", "Staff")
         Dim main As frmMain = StartSignedIn()
         Dim users As frmUsers = OpenUserManager(main)
         Post(users, Sub() users.mnuNewGrp.PerformClick())
@@ -166,21 +180,30 @@ Public Class AdminTests
         Dim settled As Integer = draws
         Threading.Thread.Sleep(1000)
         Assert.Equal(settled, draws)
-        Dim box As Rectangle = OnUi(prop, Function() hoursNode.Bounds)
+        ' Clicked twice, then left by the arrow key: the boxes show the options of the menu above.
+        Dim staff As TreeNode = OnUi(prop, Function() tv.Nodes(0).Nodes(1))
+        Dim box As Rectangle = OnUi(prop, Function() staff.Bounds)
+        XClick(tv, New Point(box.X + 5, box.Y + box.Height \ 2))
+        WaitUntil(Function() OnUi(prop, Function() staff.IsSelected), "the module to be selected")
+        XClick(tv, New Point(box.X + 5, box.Y + box.Height \ 2))
+        RunTool("xdotool", "key Up")
+        WaitUntil(Function() OnUi(prop, Function() Not staff.IsSelected), "the menu above")
+        Assert.True(OnUi(prop, Function() prop.chkUpd.Checked))
+        box = OnUi(prop, Function() tasksNode.Bounds)
         XClick(tv, New Point(box.X + 5, box.Y + box.Height \ 2), 3)
         WaitUntil(Function() OnUi(prop, Function() prop.cmsToMenus.Visible), "the Read only menu")
         box = OnUi(prop, Function() prop.mnuReadOnly.Bounds)
         XClick(prop.cmsToMenus, New Point(box.X + 20, box.Y + box.Height \ 2))
-        WaitUntil(Function() OnUi(prop, Function() hoursNode.NodeFont IsNot Nothing AndAlso hoursNode.NodeFont.Italic), "the read-only menu in italics")
+        WaitUntil(Function() OnUi(prop, Function() tasksNode.NodeFont IsNot Nothing AndAlso tasksNode.NodeFont.Italic), "the read-only menu in italics")
         Click(prop.btnOK)
         WaitUntil(Function() Names(users.lvGroups) = "Admin|Clerks", "the new group in the list")
 
         Dim group As Integer = CInt(Scalar(UsersDb, "SELECT GroupUCode FROM tblGroups WHERE GroupName = 'Clerks'"))
         Dim menus As String = String.Join("|", Rows(UsersDb, "SELECT [COUNTER], MenuAllowed FROM tblGroups2Menus WHERE GroupUCode = @p0 ORDER BY [COUNTER]", group).Rows.Cast(Of DataRow)().Select(Function(r) $"{r(0)}{r(1)}"))
-        Assert.Equal($"{tasks}Y|{hours}R", menus)
+        Assert.Equal($"{tasks}R|{hours}Y", menus)
         Assert.Equal("X", Scalar(UsersDb, "SELECT Rights FROM tblGroups2Modules WHERE GroupUCode = @p0 AND [COUNTER] = @p1", group, projects))
         Assert.Equal("N", Scalar(UsersDb, "SELECT GroupConfigurationRight FROM tblGroups WHERE GroupUCode = @p0", group))
-        Assert.Equal("-,Clerks,AddGroup,Projects:X", UsersLog())
+        Assert.Equal("-,Clerks,AddGroup,Projects:X;Staff:N", UsersLog())
     End Sub
 
     <Fact>
@@ -194,12 +217,15 @@ Public Class AdminTests
         Post(users, Sub() users.mnuNewGrp.PerformClick())
         Dim prop As frmUsersProp = WaitProp()
         TypeText(prop.txtGroup, "Leads")
+        Dim choose = Sub(scheme As String)
+                         OnUi(prop, Sub()
+                                        prop.tbcProperties.SelectedTab = prop.tabConf
+                                        prop.drdSchemes.SelectedIndex = prop.drdSchemes.FindStringExact(scheme)
+                                    End Sub)
+                         Raise(prop.drdSchemes, "OnSelectionChangeCommitted", EventArgs.Empty)
+                     End Sub
         For Each scheme As String In {"Clerks", "Admin"}
-            OnUi(prop, Sub()
-                           prop.tbcProperties.SelectedTab = prop.tabConf
-                           prop.drdSchemes.SelectedIndex = prop.drdSchemes.FindStringExact(scheme)
-                       End Sub)
-            Raise(prop.drdSchemes, "OnSelectionChangeCommitted", EventArgs.Empty)
+            choose(scheme)
             If scheme = "Clerks" Then
                 OnUi(prop, Sub()
                                prop.tvModules.SelectedNode = prop.tvModules.Nodes(0).Nodes(0)
@@ -210,11 +236,23 @@ Public Class AdminTests
         Next
         Click(prop.btnApply)
         WaitUntil(Function() UsersLog() <> "", "the first save")
+        OpenFails(main, True)
+        Click(prop.btnApply)
+        Assert.Contains("Login failed", AnswerMessage())
+        OpenFails(main, False)
         Click(prop.btnOK)
         WaitUntil(Function() Names(users.lvGroups) = "Admin|Clerks|Leads", "the group in the list")
 
         Assert.Equal("-,Leads,AddGroup,Projects:F|-,Leads,GroupRights,Projects:F", UsersLog())
         Assert.Equal(1, CInt(Scalar(UsersDb, "SELECT COUNT(*) FROM tblGroups2Modules WHERE [COUNTER] = @p0 AND GroupUCode > @p1", projects, clerks)))
+
+        ' The Admin group, which has its rows, keeps them: they are updated.
+        SelectItem(users.lvGroups, "Admin")
+        Raise(users.lvGroups, "OnItemActivate", EventArgs.Empty)
+        prop = Loaded(Of frmUsersProp)(Function(f) f.txtGroup.Text = "Admin" AndAlso f.PictureBox1.Image IsNot Nothing)
+        choose("Admin")
+        Click(prop.btnOK)
+        WaitUntil(Function() UsersLog().EndsWith("|-,Admin,GroupRights,Projects:F"), "the Admin group's save")
     End Sub
 
     <Fact>
@@ -266,6 +304,7 @@ Public Class AdminTests
     Public Sub Delete_RefusesAdmin_AsksFirst_RemovesUserWithLinks()
         Dim counter As Integer = AddModule("PT", "Projects")
         Dim bob As Integer = AddUser("Bob", "pw")
+        AddRow(UsersDb, "tblGroups", New With {.GroupName = "Clerks", .GroupConfigurationRight = "N"})
         Exec(UsersDb, "INSERT INTO tblUsers2Modules VALUES (@p0, @p1, 'F'); INSERT INTO tblUsers2Menus VALUES (@p0, @p1, 'Y')", bob, counter)
         Dim main As frmMain = StartSignedIn()
         Dim users As frmUsers = OpenUserManager(main)
@@ -275,6 +314,15 @@ Public Class AdminTests
         SelectItem(users.lvGroups, "Admin")
         Post(users, Sub() users.mnuDel.PerformClick())
         Assert.Equal("You can't delete Admin group!", AnswerMessage())
+        OpenFails(main, True)
+        For Each item As String In {"Clerks", "Bob"}
+            SelectItem(If(item = "Bob", users.lvUsers, users.lvGroups), item)
+            Post(users, Sub() users.mnuDel.PerformClick())
+            AnswerMessage(DialogResult.Yes)
+            Assert.Contains("Login failed", AnswerMessage())
+        Next
+        OpenFails(main, False)
+        Assert.Equal("Admin|Clerks", Names(users.lvGroups))
 
         SelectItem(users.lvUsers, "Bob")
         Post(users, Sub() users.mnuDel.PerformClick())
@@ -349,6 +397,8 @@ Public Class AdminTests
                        pref.chkCloseSmallQM.Checked = True
                        Assert.True(pref.btnApp.Enabled)
                        pref.txtServer.Text = "smtp.example"
+                       pref.chkAuth.Checked = True
+                       pref.txtPassword.Text = "mailpw"
                        pref.numFontIncrease.Value = 2
                        pref.TabControl1.SelectedTab = pref.tbToolbar
                        pref.chkShowToolbar.Checked = True
@@ -357,6 +407,7 @@ Public Class AdminTests
         Click(pref.btnOK)
         WaitUntil(Function() Not pref.Visible, "the preferences to close")
         Assert.Equal(tasks, CInt(Scalar(UsersDb, "SELECT ItemCounter FROM tblToolbar")))
+        Assert.IsType(Of Byte())(Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\\LANMEVIO\\RedKey\\Preferences").GetValue("Password"))
 
         Click(main, main.mnuAdminSystemPreferences)
         pref = Loaded(Of frmPreferences)(Function(f) f.chkCloseSmallQM.Checked)
@@ -365,9 +416,18 @@ Public Class AdminTests
                        Assert.True(pref.chkShowToolbar.Checked)
                        Assert.Equal(2D, pref.numFontIncrease.Value)
                        Assert.Equal("smtp.example", pref.txtServer.Text)
-                       Assert.Equal(6, pref.tvModules.Nodes(0).Nodes(0).Nodes(0).Nodes(0).ImageIndex)
+                       Assert.Equal("mailpw", pref.txtPassword.Text)
                        Assert.False(pref.btnApp.Enabled)
+                       pref.chkShowToolbar.Checked = False
+                       pref.chkShowToolbar.Checked = True
+                       Assert.Equal(1, pref.tvModules.Nodes.Count)
+                       Assert.Equal(6, pref.tvModules.Nodes(0).Nodes(0).Nodes(0).Nodes(0).ImageIndex)
+                       pref.tvModules.SelectedNode = pref.tvModules.Nodes(0).Nodes(0).Nodes(0).Nodes(0)
                    End Sub)
+        OpenFails(main, True)
+        Click(pref.btnApp)
+        Assert.Contains("Login failed", AnswerMessage())
+        OpenFails(main, False)
         Click(pref.btnCancel)
         WaitUntil(Function() Not pref.Visible, "the preferences to close")
         StopUi()

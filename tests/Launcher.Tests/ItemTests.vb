@@ -198,9 +198,12 @@ Public Class ItemTests
     <Fact>
     Public Sub ToolsItem_StartsItsItem()
         AddItem("AC", "T", "Ask", New With {.MENU_TYPE = "C", .PROJECT = "DFQ_MGR"})
+        AddItem("AC", "T", "Month end", New With {.MENU_TYPE = "C", .PROJECT = "Wizards", .CUSTOM_START = "7"})
         Dim main As frmMain = StartSignedIn()
         Click(main, MenuItem(main, main.mnuTools, "Ask"))
         WaitForm(Of frmQueryMgr)()
+        Click(main, MenuItem(main, main.mnuTools, "Month end"))
+        WaitUntil(Function() OnUi(main, Function() main.mnuTaskList.Visible), "the task list")
     End Sub
 
     <Fact>

@@ -147,6 +147,7 @@ Public Class StartupTests
         Dim groupCounter As Integer = AddRow(UsersDb, "APPMGR", New With {.MENU = "Finance", .FUNCTION = "0", .MODULE = "G2", .SEQ_NUM = 3, .JUMP_TO = "GRP8"})
         Exec(UsersDb, "INSERT INTO tblGroups2Modules VALUES (1, @p0, 'R')", groupCounter)
         Exec(UsersDb, "INSERT INTO tblGroups2Modules VALUES (1, @p0, 'R')", AddRow(UsersDb, "APPMGR", New With {.MENU = "Ledger", .FUNCTION = "1", .MODULE = "GL", .GRP_SEQ = "8"}))
+        AddUser("Bob", "N")
         Dim main As frmMain = StartSignedIn()
 
         Click(main, main.mnuFileDisconnect)
@@ -164,10 +165,16 @@ Public Class StartupTests
         AnswerMessage(DialogResult.No)
         OnUi(main, Sub() Assert.True(main.mnuFileDisconnect.Enabled))
 
+        ' Declined, the old user stays signed in; the logout written is the old user's.
+        Click(main, main.mnuFileLogDiffUser)
+        LogIn("Bob", "pw")
+        AnswerMessage(DialogResult.No)
+        Assert.Equal("Admin", CommonRes.CurrentUser.UserName)
         Click(main, main.mnuFileLogDiffUser)
         LogIn("Admin", "admin")
         AnswerMessage(DialogResult.Yes)
         WaitUntil(Function() other.IsDisposed, "the other window to close")
+        Assert.Equal("Admin|Admin", String.Join("|", Rows(UsersDb, "SELECT UserName FROM tblAccessLog WHERE Action = 'LogOut'").Rows.Cast(Of DataRow)().Select(Function(r) r(0))))
 
         OnUi(main, Sub()
                        main.tvModules.Nodes(0).Expand()
