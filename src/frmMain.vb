@@ -293,8 +293,8 @@ Public Class frmMain
         Dim oldUser As RKbaseUser = CommonRes.CurrentUser
         res = fLogin.ShowDialog(Me)
         If res = DialogResult.OK Then
-            ' The sign-in made the new user current: the old one stays until his forms are closed
-            ' and his logout is written.
+            ' The sign-in made the new user current: the old one stays until its forms are closed
+            ' and its logout is written.
             Dim newUser As RKbaseUser = CommonRes.CurrentUser
             CommonRes.CurrentUser = oldUser
             Dim id As Integer
