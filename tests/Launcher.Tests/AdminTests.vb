@@ -1,7 +1,7 @@
 Imports System.Reflection
 Imports Launcher
 
-''' <summary>Issue 6: the Admin and Help menus: user manager and rights, passwords, preferences,
+''' <summary>The Admin and Help menus: user manager and rights, passwords, preferences,
 ''' global preferences, system tables, slide show, error log switch, about and help.</summary>
 Public Class AdminTests
     Inherits UiTest

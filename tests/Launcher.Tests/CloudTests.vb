@@ -3,7 +3,7 @@ Imports System.Net.Sockets
 Imports Launcher
 Imports Microsoft.Win32
 
-''' <summary>Issue 8: cloud deployment (updates, view files, updater) through the deploy stand-in, and messaging.</summary>
+''' <summary>Cloud deployment (updates, view files, updater) through the deploy stand-in, and messaging.</summary>
 Public Class CloudTests
     Inherits UiTest
 

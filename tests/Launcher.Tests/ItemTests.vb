@@ -2,7 +2,7 @@ Imports System.IO.Compression
 Imports Launcher
 Imports Microsoft.Win32
 
-''' <summary>Issue 4: programs, reports, password items, item properties, postings, tools, task list, toolbar.</summary>
+''' <summary>Programs, reports, password items, item properties, postings, tools, task list, toolbar.</summary>
 Public Class ItemTests
     Inherits UiTest
 

@@ -1,6 +1,6 @@
 Imports Launcher
 
-''' <summary>Issue 7: command-line actions, the start screen, custom mode, role-based window, login actions.</summary>
+''' <summary>Command-line actions, the start screen, custom mode, role-based window, login actions.</summary>
 Public Class StartModeTests
     Inherits UiTest
 

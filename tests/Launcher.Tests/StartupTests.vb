@@ -1,7 +1,7 @@
 Imports Launcher
 Imports Microsoft.Win32
 
-''' <summary>Issue 2: start, sign-in, the module tree and menus, the File menu.</summary>
+''' <summary>Start, sign-in, the module tree and menus, the File menu.</summary>
 Public Class StartupTests
     Inherits UiTest
 

@@ -1,7 +1,7 @@
 Imports Launcher
 Imports RKbaseControlLib
 
-''' <summary>Issue 5: a view group (stubs/ProjectTracking's group definition) and Help > Create support ticket.</summary>
+''' <summary>A view group (stubs/ProjectTracking's group definition) and Help > Create support ticket.</summary>
 Public Class ViewGroupTests
     Inherits UiTest
 

@@ -1,7 +1,7 @@
 Imports Launcher
 Imports RKbaseControlLib
 
-''' <summary>Issue 4, the views: a view item opens its assembly's frmView, which shows and writes its rows.</summary>
+''' <summary>The views: a view item opens its assembly's frmView, which shows and writes its rows.</summary>
 Public Class ViewTests
     Inherits UiTest
 
@@ -123,7 +123,7 @@ Public Class ViewTests
         WaitUntil(Function() DbNames() = "Alpha 2,Beta", "the changed row")
     End Sub
 
-    ''' <summary>Issue 18: the module rights letter that frmMain hands a view decides what it changes.</summary>
+    ''' <summary>The module rights letter that frmMain hands a view decides what it changes.</summary>
     <Fact>
     Public Sub ModuleRights_DecideWhatTheViewChanges_AMenuMarkedReadOnlyOpensReadOnly()
         AddItem("PT", "E", "Projects", New With {.VIEWNAME = "ProjectTracking.Project"})
@@ -151,7 +151,7 @@ Public Class ViewTests
         WaitUntil(Function() DbNames() = "Alpha 2,Beta,Gamma", "the new row saved")
     End Sub
 
-    ''' <summary>Issue 17: Mono's grid showed nothing for a value that its column refuses, and Save went
+    ''' <summary>Mono's grid showed nothing for a value that its column refuses, and Save went
     ''' on, wrote a row without it and left the grid pointing at no row.</summary>
     <Fact>
     Public Sub RefusedValue_IsNamed_SaveWritesNothing_TheCorrectedRowIsSaved()
