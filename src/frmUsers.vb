@@ -86,7 +86,6 @@ Public Class frmUsers
 
     End Sub
     Private Function DeleteUser(ByVal UserUCode As Integer) As Boolean
-        Dim L_SQLConn As SqlConnection = mConn
         Dim L_SQLCmd As SqlCommand
         Dim SQL As String
 
@@ -97,13 +96,13 @@ Public Class frmUsers
             ' mConn must be closed on entry, because Open throws on an open connection. Finally
             ' closes it again for the next caller. No transaction is left from an earlier delete.
             mTrans = Nothing
-            L_SQLConn.Open()
+            mConn.Open()
 
             ' The three deletes share one transaction, so either all of them apply or, on a
             ' SqlException, none do.
-            mTrans = L_SQLConn.BeginTransaction
+            mTrans = mConn.BeginTransaction
 
-            L_SQLCmd.Connection = L_SQLConn
+            L_SQLCmd.Connection = mConn
             L_SQLCmd.Transaction = mTrans
             ' One parameter serves all three statements; only CommandText changes between them.
             L_SQLCmd.Parameters.AddWithValue("@UserUCode", UserUCode)
@@ -139,13 +138,12 @@ Public Class frmUsers
             MsgBox(SQLEx.Message, , "UserManager")
         Finally
 
-            L_SQLConn.Close()
+            mConn.Close()
 
         End Try
 
     End Function
     Private Function DeleteGroup(ByVal GroupUCode As Integer) As Boolean
-        Dim L_SQLConn As SqlConnection = mConn
         Dim L_SQLCmd As SqlCommand
         Dim SQL As String
 
@@ -154,13 +152,13 @@ Public Class frmUsers
         Try
 
             mTrans = Nothing
-            L_SQLConn.Open()
+            mConn.Open()
 
             ' Same pattern as DeleteUser: it needs a closed connection, and the three deletes run
             ' in one transaction.
-            mTrans = L_SQLConn.BeginTransaction
+            mTrans = mConn.BeginTransaction
 
-            L_SQLCmd.Connection = L_SQLConn
+            L_SQLCmd.Connection = mConn
             L_SQLCmd.Transaction = mTrans
             L_SQLCmd.Parameters.AddWithValue("@GroupUCode", GroupUCode)
 
@@ -196,7 +194,7 @@ Public Class frmUsers
             MsgBox(SQLEx.Message, , "UserManager")
         Finally
 
-            L_SQLConn.Close()
+            mConn.Close()
 
         End Try
 

@@ -149,9 +149,9 @@ Public Class frmViewGroup
         Show()
         ' The master is shown first so its data is loaded before GetMasterKeyVal reads it for each
         ' child.
-        CType(mMasterView, RKbaseControlLib.frmView).Show()
+        mMasterView.Show()
         For Each Child In Me.MdiChildren
-            If Child.Name <> CType(mMasterView, RKbaseControlLib.frmView).Name Then
+            If Child.Name <> mMasterView.Name Then
                 xmlView = Child.ItemProperties("xmlViewDef")
                 xmlRelation = xmlView.GetElementsByTagName("Relation")(0)
                 ' InputKeyVal is set before Show so the child's first load already follows the
@@ -163,7 +163,7 @@ Public Class frmViewGroup
             End If
         Next
         ' Each child's Show activated that child, so the master is activated again at the end.
-        CType(mMasterView, RKbaseControlLib.frmView).Focus()
+        mMasterView.Focus()
         Me.ActivateMdiChild(mMasterView)
         Me.mMasterView.RKbasePageMgt1.SetHighlight()
         AddHandler Me.mMasterView.RKbasePageMgt1.BeforeSave, AddressOf BeforeSave
@@ -184,7 +184,7 @@ Public Class frmViewGroup
             Dim oView As RKbaseControlLib.frmView
             Dim xmlView As XmlElement
             For Each oView In Me.MdiChildren
-                If oView.Name <> CType(Me.mMasterView, RKbaseControlLib.frmView).Name Then
+                If oView.Name <> Me.mMasterView.Name Then
                     xmlView = oView.ItemProperties("xmlViewDef")
                     If xmlView.GetAttribute("RefreshOnMasterChanges") <> Nothing Then
                         If xmlView.GetAttribute("RefreshOnMasterChanges") = True Then
@@ -206,7 +206,7 @@ Public Class frmViewGroup
             Dim oView As RKbaseControlLib.frmView
             Dim xmlView As XmlElement
             For Each oView In Me.MdiChildren
-                If oView.Name <> CType(Me.mMasterView, RKbaseControlLib.frmView).Name Then
+                If oView.Name <> Me.mMasterView.Name Then
                     xmlView = oView.ItemProperties("xmlViewDef")
                     If xmlView.GetAttribute("RefreshOnMasterChanges") <> Nothing Then
                         If xmlView.GetAttribute("RefreshOnMasterChanges") = True Then
@@ -233,8 +233,8 @@ Public Class frmViewGroup
 
         ' MasterField must be "Table.Column". For example, "Orders.ID" gives table "Orders" and
         ' column "ID". A value without a dot throws on the next line.
-        strMasterTable = xmlRel.GetAttribute("MasterField").Split(CType(".", Char))(0)
-        strMasterCol = xmlRel.GetAttribute("MasterField").Split(CType(".", Char))(1)
+        strMasterTable = xmlRel.GetAttribute("MasterField").Split("."c)(0)
+        strMasterCol = xmlRel.GetAttribute("MasterField").Split("."c)(1)
 
         ' RelType "1" reads row 0 of the master table. Any other value reads the current row of
         ' the grid named MasterControlName and returns Nothing if that grid is missing, empty or
@@ -310,11 +310,11 @@ Public Class frmViewGroup
         If oView.RKbaseDynHolder1.EditMode Then
             Return
         End If
-        If CType(sender, RKbaseControlLib.frmView).Name <> CType(mMasterView, RKbaseControlLib.frmView).Name Then
+        If CType(sender, RKbaseControlLib.frmView).Name <> mMasterView.Name Then
             xmlRel = CType(CType(oView.ItemProperties("xmlViewDef"), XmlElement).GetElementsByTagName("Relation")(0), XmlElement)
             NewCell = Me.GetMasterKeyVal(xmlRel)
-            tabNam = xmlRel.GetAttribute("RelField").Split(CType(".", Char))(0)
-            colNam = xmlRel.GetAttribute("RelField").Split(CType(".", Char))(1)
+            tabNam = xmlRel.GetAttribute("RelField").Split("."c)(0)
+            colNam = xmlRel.GetAttribute("RelField").Split("."c)(1)
 
             ' Re-sorts only when the current sort column, without brackets, differs from RelField.
             If xmlRel.GetAttribute("RelField") <> ClearBrackets(oView.RKbasePageMgt1.SortDataVal.FullName) Then
