@@ -66,7 +66,7 @@ Public Class frmPreferences
         btnApp.Enabled = False
     End Sub
 
-    Private Sub chkCloseSmallQM_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkCloseSmallQM.CheckedChanged, chkOneRunning.CheckedChanged, chkMessaging.CheckedChanged, chkAcceptsReturn.CheckedChanged, chkSSL.CheckedChanged, chkBrowsersMaximized.CheckedChanged, chkBrowsersMaximized.CheckedChanged
+    Private Sub chkCloseSmallQM_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkCloseSmallQM.CheckedChanged, chkOneRunning.CheckedChanged, chkMessaging.CheckedChanged, chkAcceptsReturn.CheckedChanged, chkSSL.CheckedChanged, chkBrowsersMaximized.CheckedChanged
 
         btnApp.Enabled = True
     End Sub
@@ -216,7 +216,7 @@ Public Class frmPreferences
                             nLevel1(iLevel1).SelectedImageIndex = 2
                             arrFlags(iLevel1) = True
                         End If
-                        nLevel2 = nLevel1(iLevel1).Nodes.Add((GetStr(dr1.Item("MENU"))))
+                        nLevel2 = nLevel1(iLevel1).Nodes.Add(GetStr(dr1.Item("MENU")))
                         nLevel2.ImageIndex = 5
                         nLevel2.SelectedImageIndex = 5
                         nd.iCounter = dr1.Item("COUNTER")
@@ -242,7 +242,7 @@ Public Class frmPreferences
                 Exit Sub
             End If
 
-            If Not (CInt(e.X - objNode.Bounds.Left) < 0) Then Exit Sub
+            If Not (e.X - objNode.Bounds.Left < 0) Then Exit Sub
 
             If objNode.IsSelected = False Then
                 mPlusSelectFlag = False
@@ -332,7 +332,7 @@ Public Class frmPreferences
         Dim strComand As String
         Dim sqlComm As New SqlClient.SqlCommand
         Dim ex As SqlClient.SqlException
-        Dim iPint As Integer
+        Dim iRights As Integer
 
         Try
             sqlComm.Parameters.AddWithValue("@user", CurrentUser.UserUCode)
@@ -401,9 +401,9 @@ Public Class frmPreferences
         End Select
 
         'sumation of rights
-        iPint = iMR Or iUR
+        iRights = iMR Or iUR
         'Return in string (N-no rights,F-full control) 
-        Select Case iPint
+        Select Case iRights
             Case Is >= 28
                 Return "F"
             Case Is >= 24
