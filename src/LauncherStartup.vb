@@ -87,15 +87,15 @@ Class LauncherStartup
                         Dim action As IRKbaseAction = LoadProgram("StartScreen", "Start")
                         MainForm.UserName = System.Configuration.ConfigurationManager.AppSettings("UserName")
                         MainForm.Password = System.Configuration.ConfigurationManager.AppSettings("Password")
-                        Dim kwe As Forms.Form = action.DoAction("", MainForm)
-                        Forms.Application.Run(kwe)
+                        Dim startScreen As Forms.Form = action.DoAction("", MainForm)
+                        Forms.Application.Run(startScreen)
                     Else
                         If frm.ShowDialog() = Forms.DialogResult.OK Then
                             Dim action As IRKbaseAction = LoadProgram("StartScreen", "Start")
                             MainForm.UserName = frm.txtUserName.Text
                             MainForm.Password = frm.txtPassword.Text
-                            Dim kwe As Forms.Form = action.DoAction("", MainForm)
-                            Forms.Application.Run(kwe)
+                            Dim startScreen As Forms.Form = action.DoAction("", MainForm)
+                            Forms.Application.Run(startScreen)
                         End If
                     End If
                 Else

@@ -140,11 +140,11 @@ Public Class frmMain
                 If ViewName <> "" Then
                     ' ViewName and ProgramName are "<a>.<b>" and are passed to the loader as (b,
                     ' a). A missing key compares equal to "" and is skipped.
-                    Dim frmCashierHome As Form = RKbaseCommon.CommonRes.LoadView(ViewName.Split("."c)(1), ViewName.Split("."c)(0))
+                    Dim frmCustomView As Form = RKbaseCommon.CommonRes.LoadView(ViewName.Split("."c)(1), ViewName.Split("."c)(0))
                     ' In custom mode, closing this view closes the launcher, since the launcher
                     ' itself stays hidden.
-                    AddHandler frmCashierHome.FormClosed, AddressOf CustomFormClosed
-                    frmCashierHome.Show()
+                    AddHandler frmCustomView.FormClosed, AddressOf CustomFormClosed
+                    frmCustomView.Show()
                 End If
                 Dim programName As String = System.Configuration.ConfigurationManager.AppSettings("ProgramName")
                 If programName <> "" Then
@@ -481,7 +481,7 @@ Public Class frmMain
         mnuTools.Visible = False
     End Sub
 
-    Private Sub TreeView1_AfterSelect(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles tvModules.AfterSelect
+    Private Sub tvModules_AfterSelect(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles tvModules.AfterSelect
         ' Group nodes carry no Tag, so they show no item menus.
         If e.Node.Tag Is Nothing Then
             HideMenus()
@@ -500,7 +500,7 @@ Public Class frmMain
         Dim Key() As String = {"E", "V", "R", "M", "P", "C", "T"}
         Dim myMenu As ToolStripMenuItem
         Dim bSeparatorInViews As Boolean
-        Dim bSeparatorInReportsX As Boolean
+        Dim bSeparatorInReports As Boolean
         UsersCmd.Connection = ConnUsers
         UsersCmd.Connection.Open()
         Try
@@ -532,27 +532,27 @@ Public Class frmMain
                 UsersDR = UsersCmd.ExecuteReader
                 Dim tMenu As ToolStripMenuItem
                 Dim mData As ArrayList
-                Dim rightClickHandler As EventHandler
+                Dim clickHandler As EventHandler
                 Select Case Key(I)
                     Case "E", "V"
                         tMenu = Me.mnuSubMenu
-                        rightClickHandler = AddressOf SubMenuItem_Click
+                        clickHandler = AddressOf SubMenuItem_Click
                     Case "R", "M"
                         tMenu = Me.mnuReport
                         mData = mReportData
-                        rightClickHandler = AddressOf ReportItem_Click
+                        clickHandler = AddressOf ReportItem_Click
                     Case "P"
                         tMenu = Me.mnuPosting
                         mData = Me.mPostingData
-                        rightClickHandler = AddressOf PostingItem_Click
+                        clickHandler = AddressOf PostingItem_Click
                     Case "C"
                         tMenu = Me.mnuProgram
                         mData = Me.mProgramData
-                        rightClickHandler = AddressOf ProgramItem_Click
+                        clickHandler = AddressOf ProgramItem_Click
                     Case "T"
                         tMenu = Me.mnuTools
                         mData = Me.mToolsData
-                        rightClickHandler = AddressOf ToolsItem_Click
+                        clickHandler = AddressOf ToolsItem_Click
                 End Select
 
                 bAnyValues = False
@@ -575,10 +575,10 @@ Public Class frmMain
                         mnuSubMenu.DropDownItems.Add(New ToolStripSeparator())
                         bSeparatorInViews = True
                     End If
-                    If Not bSeparatorInReportsX And mnuReport.Visible And Key(I) = "M" Then
+                    If Not bSeparatorInReports And mnuReport.Visible And Key(I) = "M" Then
                         mnuReport.DropDownItems.Add(New ToolStripSeparator())
                         mData.Add(Nothing)
-                        bSeparatorInReportsX = True
+                        bSeparatorInReports = True
                     End If
 
                     Dim icon As Image = Nothing
@@ -592,7 +592,7 @@ Public Class frmMain
                     End If
                     myMenu = New ToolStripMenuItem(Trim(CommonRes.GetStr(UsersDR("Menu"))) & If(subItemsCount > 0, String.Format(" ({0})", subItemsCount), ""),
                                                    icon,
-                                                   rightClickHandler,
+                                                   clickHandler,
                                                    CommonRes.GetStr(UsersDR("COUNTER")))
                     ' A row with MENU_TYPE "S" and a MISC1 value becomes a parent keyed by MISC1. The
                     ' first such row per key wins. The parent row itself is still added to tMenu by
@@ -700,7 +700,7 @@ Public Class frmMain
         ToolStripStatusLabel1.Text = ""
     End Sub
 
-    Private Sub TreeView1_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles tvModules.MouseDown
+    Private Sub tvModules_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles tvModules.MouseDown
         ' A right click selects the node under the cursor first, so the context menu shows that
         ' node's views.
         If e.Button = MouseButtons.Right Then tvModules.SelectedNode = tvModules.GetNodeAt(e.X, e.Y)
@@ -709,7 +709,7 @@ Public Class frmMain
         ToolStripStatusLabel1.Text = ""
     End Sub
 
-    Private Sub ContextMenu1_Popup(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles ContextMenu1.Opening
+    Private Sub ContextMenu1_Opening(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles ContextMenu1.Opening
         ' Rebuilt on every opening from the current module's view items, keeping each Name so
         ' SubMenuItem_Click receives the counter.
         ContextMenu1.Items.Clear()
@@ -1055,7 +1055,7 @@ Public Class frmMain
         Return Not (res = DialogResult.Cancel)
     End Function
 
-    Private Sub GetTaskListMenu(ByVal IDList As Integer)
+    Private Sub GetTaskListMenu(ByVal WizardKey As Integer)
         Dim RosCmd As New SqlCommand
         Dim RosDR As DataRow
         Dim RosDA As New SqlDataAdapter
@@ -1063,7 +1063,7 @@ Public Class frmMain
         Dim SQL As String
         mnuTaskList.DropDownItems.Clear()
         mTaskListData.Clear()
-        SQL = "SELECT * FROM WizardDetail WHERE [Key]=" & IDList & " ORDER BY [Number]"
+        SQL = "SELECT * FROM WizardDetail WHERE [Key]=" & WizardKey & " ORDER BY [Number]"
         RosCmd.Connection = Conn
         RosCmd.CommandText = SQL
         RosDA.SelectCommand = RosCmd
@@ -1266,9 +1266,9 @@ Public Class frmMain
     End Sub
 
     Private Sub mnuAdminSystemPreferences_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuAdminSystemPreferences.Click
-        Dim fPrefernces As New frmPreferences
-        fPrefernces.Conn = ConnUsers
-        fPrefernces.ShowDialog()
+        Dim fPreferences As New frmPreferences
+        fPreferences.Conn = ConnUsers
+        fPreferences.ShowDialog()
     End Sub
 
     Private Sub LoadPreferences()
@@ -1440,12 +1440,12 @@ Public Class frmMain
         End If
     End Sub
 
-    Private Sub mfrmWarnings_StatusChanged(obj As Integer) Handles mfrmWarnings.StatusChanged
-        ' obj is the count of new messages. A positive count shows the warning icon (ImageList3
+    Private Sub mfrmWarnings_StatusChanged(count As Integer) Handles mfrmWarnings.StatusChanged
+        ' count is the number of new messages. A positive count shows the warning icon (ImageList3
         ' index 1) and flashes the taskbar once. Zero restores the plain icon (index 0).
-        If obj > 0 Then
+        If count > 0 Then
             ToolStripStatusLabel2.Image = ImageList3.Images(1)
-            ToolStripStatusLabel2.Text = String.Format(CommonRes.CommonResManager.GetString("strNewMessages"), obj)
+            ToolStripStatusLabel2.Text = String.Format(CommonRes.CommonResManager.GetString("strNewMessages"), count)
             FlashWindow(Me, enuFlashOptions.FLASHW_TRAY, 1)
 
         Else
@@ -1469,10 +1469,10 @@ Public Class frmMain
     End Sub
 
 
-    Private Sub mnuReportDesigner_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuSlideShow.Click
+    Private Sub mnuSlideShow_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuSlideShow.Click
         Try
-            Dim fExcelDesigner As New frmRotate
-            fExcelDesigner.Show()
+            Dim fSlideShow As New frmRotate
+            fSlideShow.Show()
 
         Catch ex As Exception
 
@@ -1501,7 +1501,7 @@ Public Class frmMain
 
         End Try
     End Sub
-    Private Sub frmMain_FormClosing(sender As Object, e As FormClosedEventArgs) Handles MyBase.FormClosed
+    Private Sub frmMain_FormClosed(sender As Object, e As FormClosedEventArgs) Handles MyBase.FormClosed
         Try
 
             ' Not under a debugger: the updater files are refreshed, then Updater.exe is started

@@ -221,16 +221,15 @@ Partial Public Class frmUsersProp
 
     Public Function InitModulesTree(ByVal strName As String) As Boolean
         Dim tn As TreeNode
-        Dim tnLevel4 As TreeNode
-        Dim tnLevel25 As TreeNode
-        Dim tnLevel4Child As TreeNode
+        Dim tnModule As TreeNode
+        Dim tnMenu As TreeNode
         Dim strModule As String
-        Dim intLevel25Order As Integer
+        Dim intCategory As Integer
         Dim strSQL As String
         Dim strFunct As String
-        Dim blLevel25Exist(6) As Boolean
-        Dim strLevel25Names() As String = {"Enter", "View", "Report", "Report(More)", "Posting", "Custom", "Tools"}
-        Dim tnLevel25Nodes(6) As TreeNode
+        Dim blCategoryExist(6) As Boolean
+        Dim strCategoryNames() As String = {"Enter", "View", "Report", "Report(More)", "Posting", "Custom", "Tools"}
+        Dim tnCategoryNodes(6) As TreeNode
         Dim daAll As New SqlDataAdapter
         Dim dtAll As New DataTable
         Dim dtTmp As New DataTable
@@ -251,14 +250,14 @@ Partial Public Class frmUsersProp
         For Each dr1 In dtAll.Rows
             ' Rows with a JUMP_TO value get no module node.
             If Trim(GetStr(dr1("JUMP_TO"))) = "" Then
-                tnLevel4 = tn.Nodes.Add(Trim(GetStr(dr1("MENU"))))
+                tnModule = tn.Nodes.Add(Trim(GetStr(dr1("MENU"))))
                 ' Reusing nd is fine because assigning a structure to Tag boxes a separate copy
                 ' for each node.
                 nd.iCounter = dr1("COUNTER")
-                tnLevel4.Tag = nd
-                tnLevel4.ImageIndex = 3
-                tnLevel4.SelectedImageIndex = 3
-                mcollNodes.Add(tnLevel4, GetStr(dr1("COUNTER")))
+                tnModule.Tag = nd
+                tnModule.ImageIndex = 3
+                tnModule.SelectedImageIndex = 3
+                mcollNodes.Add(tnModule, GetStr(dr1("COUNTER")))
                 strModule = GetStr(dr1("MODULE"))
                 strSQL = "SELECT [COUNTER],[MENU],[MENU_KEY],[FUNCTION],[MODULE],[GRP_SEQ],[SEQ_Num],[JUMP_TO] " & _
                           "FROM APPMGR WHERE [FUNCTION] <> '0' AND [FUNCTION] <> '1' AND [MODULE]=@Module " & _
@@ -271,47 +270,47 @@ Partial Public Class frmUsersProp
                 daAll.Fill(dtTmp)
                 ' Reset per module so categories are not shared between modules; 7 is the array
                 ' length.
-                Array.Clear(blLevel25Exist, 0, 7)
-                Array.Clear(tnLevel25Nodes, 0, 7)
+                Array.Clear(blCategoryExist, 0, 7)
+                Array.Clear(tnCategoryNodes, 0, 7)
                 For Each dr2 In dtTmp.Rows
                     ' Function letters place a menu under one of seven categories in
-                    ' strLevel25Names order. The tree is Sorted, so categories display
+                    ' strCategoryNames order. The tree is Sorted, so categories display
                     ' alphabetically.
                     Select Case UCase(Trim(GetStr(dr2("FUNCTION"))))
                         Case "E"
-                            intLevel25Order = 0
+                            intCategory = 0
                         Case "V"
-                            intLevel25Order = 1
+                            intCategory = 1
                         Case "R"
-                            intLevel25Order = 2
+                            intCategory = 2
                         Case "M"
-                            intLevel25Order = 3
+                            intCategory = 3
                         Case "P"
-                            intLevel25Order = 4
+                            intCategory = 4
                         Case "C"
-                            intLevel25Order = 5
+                            intCategory = 5
                         Case "T"
-                            intLevel25Order = 6
+                            intCategory = 6
                         Case Else
-                            intLevel25Order = 7
+                            intCategory = 7
                     End Select
                     ' Menus with any other letter get no node and are never loaded or saved.
-                    If intLevel25Order < 7 Then
-                        If blLevel25Exist(intLevel25Order) = False Then
+                    If intCategory < 7 Then
+                        If blCategoryExist(intCategory) = False Then
                             ' Category nodes are created on first use per module. They have no Tag
                             ' and start at image 5 (not allowed).
-                            tnLevel25Nodes(intLevel25Order) = tnLevel4.Nodes.Add(strLevel25Names(intLevel25Order))
-                            tnLevel25Nodes(intLevel25Order).ImageIndex = 5
-                            tnLevel25Nodes(intLevel25Order).SelectedImageIndex = 5
-                            blLevel25Exist(intLevel25Order) = True
+                            tnCategoryNodes(intCategory) = tnModule.Nodes.Add(strCategoryNames(intCategory))
+                            tnCategoryNodes(intCategory).ImageIndex = 5
+                            tnCategoryNodes(intCategory).SelectedImageIndex = 5
+                            blCategoryExist(intCategory) = True
                         End If
-                        tnLevel4Child = tnLevel25Nodes(intLevel25Order).Nodes.Add(GetStr(dr2("MENU")))
-                        tnLevel4Child.ImageIndex = 5
-                        tnLevel4Child.SelectedImageIndex = 5
+                        tnMenu = tnCategoryNodes(intCategory).Nodes.Add(GetStr(dr2("MENU")))
+                        tnMenu.ImageIndex = 5
+                        tnMenu.SelectedImageIndex = 5
                         nd.iCounter = dr2("COUNTER")
-                        tnLevel4Child.Tag = nd
-                        tnLevel4Child.ContextMenuStrip = cmsToMenus
-                        mcollNodes.Add(tnLevel4Child, GetStr(dr2("COUNTER")))
+                        tnMenu.Tag = nd
+                        tnMenu.ContextMenuStrip = cmsToMenus
+                        mcollNodes.Add(tnMenu, GetStr(dr2("COUNTER")))
                     End If
                 Next
             End If
@@ -344,11 +343,11 @@ Partial Public Class frmUsersProp
     ''' image 6, which includes a node with no children. Returns 2 when both images occur. Callers
     ''' map these to parent images 6, 5 and 7.
     ''' </summary>
-    Private Function TestAllChildren(ByVal ParrentNode As TreeNode) As Integer
+    Private Function TestAllChildren(ByVal ParentNode As TreeNode) As Integer
         Dim tn As TreeNode
         Dim bAllOff As Boolean = True
         Dim bAllOn As Boolean = True
-        For Each tn In ParrentNode.Nodes
+        For Each tn In ParentNode.Nodes
             Select Case tn.ImageIndex
                 Case 5
                     bAllOff = False
@@ -909,17 +908,17 @@ Partial Public Class frmUsersProp
     End Sub
 
     Private Sub btnChgPwd_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnChgPwd.Click
-        Dim dr As DialogResult
-        Dim x As New frmChgPassword
-        dr = x.ShowDialog
-        If dr = DialogResult.OK Then
+        Dim res As DialogResult
+        Dim fChgPwd As New frmChgPassword
+        res = fChgPwd.ShowDialog
+        If res = DialogResult.OK Then
             ' Derived with the row's stored salt, which stays the same. Leading and trailing
             ' spaces of the new password are trimmed first.
-            mtblUsers.Rows(0)("Password") = CreatePassword(Trim(x.txtNewPwd.Text), mtblUsers.Rows(0)("Salt"))
+            mtblUsers.Rows(0)("Password") = CreatePassword(Trim(fChgPwd.txtNewPwd.Text), mtblUsers.Rows(0)("Salt"))
             mChangesOccur = True
             btnApply.Enabled = True
         End If
-        x.Dispose()
+        fChgPwd.Dispose()
     End Sub
 
     Private Sub chkAdd_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles chkAdd.Click, chkDel.Click, chkNo.Click, chkRead.Click, chkUpd.Click
