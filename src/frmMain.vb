@@ -359,8 +359,6 @@ Public Class frmMain
         Dim regKey As RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\\LANMEVIO\\RedKey\\Launcher", True)
 
         For Each myTempDR In TempDT.Rows
-            Dim t As Integer = 0
-            t += 1
             Rights = CommonRes.CheckUserRights(myTempDR("COUNTER"))
             ' An empty JUMP_TO makes a leaf module node. Otherwise the row becomes a group whose
             ' children are the APPMGR rows with GRP_SEQ equal to the fourth character of JUMP_TO.
@@ -928,7 +926,7 @@ Public Class frmMain
                 PostItem.Connection = Conn
                 ' Rights come from the selected tree node. Posting items exist only while a module
                 ' leaf is selected, since group nodes hide these menus.
-                SetItemObjectProperties(CType(PostItem, CommonRes.IRKbaseItemObject), tempDR, (CType(Me.tvModules.SelectedNode.Tag, CommonRes.ModuleData).Right))
+                SetItemObjectProperties(PostItem, tempDR, (CType(Me.tvModules.SelectedNode.Tag, CommonRes.ModuleData).Right))
                 PostName = CommonRes.GetStr(tempDR("TRANS_DEF")) & "_Posting"
                 PostEventHandler = CType([Delegate].CreateDelegate(GetType(CallPostingDelegate), MyPostingsObject, PostName), CallPostingDelegate)
                 PostEventHandler.Invoke(PostItem)

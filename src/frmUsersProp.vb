@@ -226,7 +226,6 @@ Partial Public Class frmUsersProp
         Dim strModule As String
         Dim intCategory As Integer
         Dim strSQL As String
-        Dim strFunct As String
         Dim blCategoryExist(6) As Boolean
         Dim strCategoryNames() As String = {"Enter", "View", "Report", "Report(More)", "Posting", "Custom", "Tools"}
         Dim tnCategoryNodes(6) As TreeNode
@@ -744,7 +743,6 @@ Partial Public Class frmUsersProp
         Dim strOptions As String
 
         Dim comm As SqlCommand = New SqlCommand
-        Dim iOptions As Integer
         comm.Connection = mConn
         comm.Transaction = mTrans
         For Each tn In mcollNodes.Dictionary.Values
